@@ -269,7 +269,7 @@ Public Class FormSpeechMain    '系统主表单
         ' Chinese character. Otherwise the current box is kept.
         Dim str As String
         str = tbTrans.Text.Trim()
-        If str = "" OrElse SystemCtrl.CheckCharType(str(0)) = DBEnums.CHAR_TYPE.CHAR_CHINESE Then
+        If str = "" OrElse SystemCtrl.CheckCharType(str(0)) = DBEnums.CHAR_TYPE.CHINESE_CHAR Then
             currentTextbox = tbContent
         End If
     End Sub

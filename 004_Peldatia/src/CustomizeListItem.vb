@@ -231,7 +231,7 @@ Public Class CustomizeListItem
         If dbidx.IsCg Then
             cgFetch.GetCGDATA(dbidx.LibID, dbidx, False)
             cgFetch.currentCGData.WhichCg = dbidx.WhichCg
-            Dim strCategory As String = cgFetch.get_CGCategoryList(cgFetch.GetCgListIdx(dbidx.WhichCg)).ToString
+            Dim strCategory As String = cgFetch.CGCategoryList(cgFetch.GetCgListIdx(dbidx.WhichCg)).ToString
             SimpleStringExp = " （" & strCategory & "） " & vbCrLf & cgFetch.CG_Generate(True, cgFetch.currentCGData)
             SimpleStringExp = FrDataBase.DicData.FilteHTML(SimpleStringExp, True)
         ElseIf CusExp <> Nothing Then

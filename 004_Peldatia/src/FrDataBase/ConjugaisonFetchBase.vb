@@ -12,6 +12,8 @@ Implements IDisposable
     ''' Must be set before any lookup; Dispose disposes it.
     ''' </summary>
     Friend Database As DataOutput
+    Public currentCGData As CGData
+    Protected m_MultiCGIdx As Integer
     Protected m_CgHTMLTemple As String
 
     Private m_CGCategoryList As ArrayList ' GListCG()
@@ -25,6 +27,10 @@ Implements IDisposable
     Public Const CATEGORY_LEN As Integer = 19
 
 #End Region
+
+    Public Sub New(ByVal DictionaryName As String, ByVal motherPath As String)
+        Database = New DataOutput(DictionaryName, motherPath)
+    End Sub
 
     Public MustOverride ReadOnly Property CgHTMLTemple() As String
     Public MustOverride ReadOnly Property CgNoFoundTemple(ByVal NoFoundWord As String) As String

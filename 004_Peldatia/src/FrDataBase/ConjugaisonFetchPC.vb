@@ -3,11 +3,11 @@ Namespace FrDataBase
 ''' Builds conjugation pages for the PC view from resource templates, the style file and main.js.
 ''' </summary>
 Public Class ConjugaisonFetchPC
-    Inherits ESConjugaisonFetchBase
+    Inherits ConjugaisonFetchBase
 
     Sub New(ByVal DictionaryName As String, ByVal motherPath As String)
         MyBase.New(DictionaryName, motherPath)
-        currentCGData = New EsConjugaison()
+        currentCGData = New CGData()
     End Sub
 
 #Region "HTML Temple for Webview control"
@@ -73,7 +73,7 @@ Public Class ConjugaisonFetchPC
             Dim i As Integer
             For i = 0 To Str.Length - 1
                 Dim tmpIdx As New DBIndex(DBEnums.RecordItem_TYPE.CONJUGAISON_Item, cgIdx.Word)
-                Dim tmpcgData As New EsConjugaison
+                Dim tmpcgData As New CGData
                 ' Each alternative is formatted into a throwaway index and data object only to
                 ' label the menu, so currentCGData stays untouched until the final call.
                 Dim lsIdx As List(Of Integer) = FormatCGDATA(Str(i), tmpIdx, False, tmpcgData)

@@ -40,6 +40,7 @@ Namespace FrDataBase
             DictCn = 20013
         End Enum
         Public Enum RecordItem_TYPE
+            Undefined = -1
             CONJUGAISON_Item = 0
             CUSTOMDIC_Item = -999
             DIC_Item = -9999

@@ -1,0 +1,1 @@
+// Extra scripts of the conjugation page (none needed by the programs here).
