@@ -21,3 +21,17 @@ Public Class ParlerTests
         End Using
     End Sub
 End Class
+Public Class ParlerDialogProbe
+    <Fact>
+    Public Sub OpenFileThroughTheDialog()
+        Dim file As String = IO.Path.GetTempFileName
+        IO.File.WriteAllText(file, "Guten Tag", New Text.UTF8Encoding(True))
+        Using f As New FormSpeechMain, ui As New UiDriver(f)
+            f.Show()
+            ui.FileName = file
+            f.MainMenuStrip.Items(0).PerformClick()
+            CType(f.MainMenuStrip.Items(0), ToolStripMenuItem).DropDownItems("btnOpen").PerformClick()
+            Assert.Equal("Guten Tag", f.tbContent.Text)
+        End Using
+    End Sub
+End Class
