@@ -22,6 +22,21 @@ Public Class UiDriver
         keep.UnionWith(forms)
     End Sub
 
+    ''' <summary>Set to leave the other dialogs open (they close themselves).</summary>
+    Public AnswerOtherDialogs As Boolean = True
+    ''' <summary>Run after a file dialog is answered, before the program reads the file.</summary>
+    Public Chosen As Action
+
+    ''' <summary>A private field of the object, as the program sees it.</summary>
+    Public Shared Function Field(Of T)(ByVal o As Object, ByVal name As String) As T
+        Return CType(o.GetType.GetField(name, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.Static).GetValue(o), T)
+    End Function
+
+    ''' <summary>Calls a private method of the object, as the program would.</summary>
+    Public Shared Function Invoke(ByVal o As Object, ByVal name As String, ByVal ParamArray args() As Object) As Object
+        Return o.GetType.GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).Invoke(o, args)
+    End Function
+
     Public Shared Function Pump(ByVal condition As Func(Of Boolean), Optional ByVal seconds As Integer = 20) As Boolean
         Dim until As DateTime = DateTime.Now.AddSeconds(seconds)
         Do Until condition()
@@ -39,7 +54,7 @@ Public Class UiDriver
             If textField IsNot Nothing Then
                 Messages.Add(CStr(textField.GetValue(f)))
                 f.DialogResult = Answer
-            ElseIf Not AnswerFileDialog(f) Then
+            ElseIf Not AnswerFileDialog(f) AndAlso AnswerOtherDialogs Then
                 Dialogs.Add(f.GetType.Name)
                 f.DialogResult = Answer
             End If
@@ -68,6 +83,7 @@ Public Class UiDriver
             nameBox.Text = FileName
             FileName = Nothing
             okButton.PerformClick()
+            If Chosen IsNot Nothing Then Chosen()
         End If
         Return True
     End Function

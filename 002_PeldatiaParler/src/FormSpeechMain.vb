@@ -406,12 +406,11 @@ Public Class FormSpeechMain    '系统主表单
     ''' </summary>
     Private Sub GotExplainAsync(ByVal exp As OnlineDicData)
         'Translation exists, update the interface
-        tbTrans.BeginInvoke(New EventHandler(AddressOf GotExplainUpdate), exp)
+        tbTrans.BeginInvoke(New EventHandler(AddressOf GotExplainUpdate), exp, EventArgs.Empty)
     End Sub
 
     ''' <summary>
-    ''' Control.BeginInvoke passes a single argument to an EventHandler as its sender, so o carries
-    ''' the OnlineDicData.
+    ''' GotExplainAsync passes the OnlineDicData as the sender, so o carries it.
     ''' </summary>
     Private Sub GotExplainUpdate(ByVal o As Object, ByVal e As EventArgs)
         Dim d As OnlineDicData = CType(o, OnlineDicData)

@@ -70,7 +70,8 @@ Namespace Peldatia.Speech
         Friend FileName As String
 
         Public Sub Open(ByVal FileName As String, ByVal FileMode As SpeechStreamFileMode, ByVal DoEvents As Boolean)
-            Me.FileName = FileName
+            ' espeak-ng is no Mono program: the "\" of a Windows path becomes "/" here.
+            Me.FileName = FileName.Replace("\"c, IO.Path.DirectorySeparatorChar)
         End Sub
 
         Public Sub Close()
