@@ -30,8 +30,6 @@ namespace Peldatia.FrKey
             TopMost = true;
             ShowInTaskbar = false;
             StartPosition = FormStartPosition.CenterScreen;
-            AutoSize = true;
-            AutoSizeMode = AutoSizeMode.GrowAndShrink;
 
             FlowLayoutPanel panel = new FlowLayoutPanel { AutoSize = true, WrapContents = false, Margin = Padding.Empty };
             PictureBox handle = new PictureBox { Image = FrResource.GetImage("Frkey.Handler.png"), Size = new Size(12, 24), Cursor = Cursors.SizeAll };
@@ -47,6 +45,7 @@ namespace Peldatia.FrKey
             close.Click += (s, e) => Close();
             panel.Controls.Add(close);
             Controls.Add(panel);
+            ClientSize = panel.PreferredSize;
         }
 
         /// <summary>

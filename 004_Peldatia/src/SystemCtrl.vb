@@ -28,8 +28,9 @@ Public Class SystemCtrl
     Private Declare Function GetWindowsDirectory Lib "kernel32" Alias "GetWindowsDirectoryA" (ByVal lpBuffer As _
         StringBuilder, ByVal nSize As Integer) As Integer
 
-    Public Declare Function FindWindow Lib "user32" Alias "FindWindowA" (ByVal lpClassName As String, _
-        ByVal lpWindowName As String) As IntPtr
+    ' LPStr: Mono cannot pass Nothing as a Declare's default by-reference string.
+    Public Declare Function FindWindow Lib "user32" Alias "FindWindowA" (<MarshalAs(UnmanagedType.LPStr)> ByVal lpClassName As String, _
+        <MarshalAs(UnmanagedType.LPStr)> ByVal lpWindowName As String) As IntPtr
 
     Public Declare Function ShowWindow Lib "user32" Alias "ShowWindow" (ByVal hWnd As Integer, ByVal nCmdShow As _
         Integer) As Integer
