@@ -10,8 +10,8 @@ Public Class Configuration_Reciter
     '-->分割线<--
     Public Rev_Location As Point
     Public Rev_Width As Integer
-    Public Rev_BeginLine As String
-    Public Rev_EndLine As String
+    Public Rev_BeginLine As String = "A"
+    Public Rev_EndLine As String = "Z"
     Public Rev_CurrentDicType As Integer
     Public Rev_CurrentDicName As String
     Public Rev_CurrentDicInfo As String

@@ -213,12 +213,22 @@ Public Class CustomizeSQL
         sqlCmd.Parameters.AddWithValue("@deleted", item.Tombstone)
         Return True
     End Function
+    ''' <summary>
+    ''' The stored text of a time column ("yyyyMMddTHHmmss"). The columns are declared integer, so
+    ''' reading them as values gives only the leading number; the text is read as it is.
+    ''' </summary>
+    Private Shared Function PTimeText(ByVal sr As SQLiteDataReader, ByVal column As String) As String
+        Dim i As Integer = sr.GetOrdinal(column)
+        If sr.IsDBNull(i) Then Return ""
+        Return sr.GetTextReader(i).ReadToEnd
+    End Function
+
     Private Sub SqlReadCustomizeBaseItem(ByVal item As SyncItemBase, ByVal sr As SQLiteDataReader)
         item.Tombstone = CBool(sr("deleted"))
         item.LocalUpdate = CBool(sr("local_update"))
-        item.ItemAddtime = SyncItemBase.DateTimeFromPTime(sr("time_stamp").ToString)
-        item.LocalTimestamp = SyncItemBase.DateTimeFromPTime(sr("local_timestamp").ToString)
-        item.ServerTimestamp = SyncItemBase.DateTimeFromPTime(sr("server_timestamp").ToString)
+        item.ItemAddtime = SyncItemBase.DateTimeFromPTime(PTimeText(sr, "time_stamp"))
+        item.LocalTimestamp = SyncItemBase.DateTimeFromPTime(PTimeText(sr, "local_timestamp"))
+        item.ServerTimestamp = SyncItemBase.DateTimeFromPTime(PTimeText(sr, "server_timestamp"))
     End Sub
 
     Function SqlDeleteStudyListItem(ByVal dbidx As FrDataBase.DBIndex) As Boolean
@@ -550,9 +560,9 @@ Public Class CustomizeSQL
         ' Highlights are stored as Base64 of the UTF-8 text.
         cusitem.HighlightLine = Text.Encoding.UTF8.GetString(Convert.FromBase64String(sr("highlight").ToString()))
         cusitem.LegacyHighlight = sr("legacy_highlight").ToString()
-        cusitem.ItemAddtime = SyncItemBase.DateTimeFromPTime(sr("time_stamp").ToString())
-        cusitem.LocalTimestamp = SyncItemBase.DateTimeFromPTime(sr("local_timestamp").ToString())
-        cusitem.ServerTimestamp = SyncItemBase.DateTimeFromPTime(sr("server_timestamp").ToString())
+        cusitem.ItemAddtime = SyncItemBase.DateTimeFromPTime(PTimeText(sr, "time_stamp"))
+        cusitem.LocalTimestamp = SyncItemBase.DateTimeFromPTime(PTimeText(sr, "local_timestamp"))
+        cusitem.ServerTimestamp = SyncItemBase.DateTimeFromPTime(PTimeText(sr, "server_timestamp"))
     End Sub
 
     Public Function SqlSaveAnnoListItem(ByVal item As CustomizeListItemSQL, ByVal newconn As Boolean) As Boolean
@@ -689,9 +699,9 @@ Public Class CustomizeSQL
         cusitem.userExp = sr("exp").ToString()
         ' cus_cusword has no record_type column, so every custom word is typed as CUSTOMDIC_Item.
         cusitem.dbidx.RecordType = FrDataBase.DBEnums.RecordItem_TYPE.CUSTOMDIC_Item
-        cusitem.ItemAddtime = SyncItemBase.DateTimeFromPTime(sr("time_stamp").ToString())
-        cusitem.LocalTimestamp = SyncItemBase.DateTimeFromPTime(sr("local_timestamp").ToString())
-        cusitem.ServerTimestamp = SyncItemBase.DateTimeFromPTime(sr("server_timestamp").ToString())
+        cusitem.ItemAddtime = SyncItemBase.DateTimeFromPTime(PTimeText(sr, "time_stamp"))
+        cusitem.LocalTimestamp = SyncItemBase.DateTimeFromPTime(PTimeText(sr, "local_timestamp"))
+        cusitem.ServerTimestamp = SyncItemBase.DateTimeFromPTime(PTimeText(sr, "server_timestamp"))
     End Sub
 
     Public Function SqlSaveCustomWordItem(ByVal item As CustomizeListItemSQL, ByVal newconn As Boolean) As Boolean
@@ -839,7 +849,7 @@ Public Class CustomizeSQL
             cusitem.dbidx.RecordType = CType(sr("record_type"), FrDataBase.DBEnums.RecordItem_TYPE)
             cusitem.dbidx.RecordId = sr("fake_record_id")
             cusitem.dbidx.LibID = sr("fake_lib_id")
-            cusitem.ItemAddtime = SyncItemBase.DateTimeFromPTime(sr("time_stamp").ToString())
+            cusitem.ItemAddtime = SyncItemBase.DateTimeFromPTime(PTimeText(sr, "time_stamp"))
             _historyList.Add(cusitem)
         Loop
         sqlConn.Close()

@@ -129,7 +129,7 @@ Public Class ctrlScrollWord
 #Region "根据设置填充内存词典"
   ''' <summary>
   ''' Only Rev_CurrentDicType 0 to 3 selects a list. Words are kept when their lower-cased form lies
-  ''' between Rev_BeginLine and Rev_EndLine inclusive.
+  ''' between Rev_BeginLine and Rev_EndLine inclusive; a word that starts with Rev_EndLine is in range.
   ''' </summary>
   Private Sub FillByCusList()
     Dim cs As New CustomizeSQL
@@ -149,7 +149,7 @@ Public Class ctrlScrollWord
     End Select
     If Not cpls Is Nothing Then
       For Each cpl As CustomizeListItemSQL In cpls
-        If cpl.Word.ToLower < _config.Rev_BeginLine.ToLower OrElse cpl.Word.ToLower > _config.Rev_EndLine.ToLower Then
+        If cpl.Word.ToLower < _config.Rev_BeginLine.ToLower OrElse Strings.Left(cpl.Word.ToLower, _config.Rev_EndLine.Length) > _config.Rev_EndLine.ToLower Then
           Continue For '正常的就要这个限制范围
         End If
         Dim exp As String = cpl.GetSimpDbExp(dicprovider, cgprovider)
@@ -178,7 +178,7 @@ Public Class ctrlScrollWord
       If LoadWordList(_config.Rev_CurrentDicName, sr) Then
         Do While sr.Peek > -1
           line = sr.ReadLine()
-          If line.ToLower < _config.Rev_BeginLine.ToLower OrElse line.ToLower > _config.Rev_EndLine.ToLower Then
+          If line.ToLower < _config.Rev_BeginLine.ToLower OrElse Strings.Left(line.ToLower, _config.Rev_EndLine.Length) > _config.Rev_EndLine.ToLower Then
             Continue Do
           End If
           WordList.Add(New RevWordListItem(line))
