@@ -22,6 +22,8 @@ Public Class UiDriver
         keep.UnionWith(forms)
     End Sub
 
+    ''' <summary>Run on each other dialog before it is answered, as the user filling it in.</summary>
+    Public OnDialog As Action(Of Form)
     ''' <summary>Set to leave the other dialogs open (they close themselves).</summary>
     Public AnswerOtherDialogs As Boolean = True
     ''' <summary>Run after a file dialog is answered, before the program reads the file.</summary>
@@ -56,7 +58,8 @@ Public Class UiDriver
                 f.DialogResult = Answer
             ElseIf Not AnswerFileDialog(f) AndAlso AnswerOtherDialogs Then
                 Dialogs.Add(f.GetType.Name)
-                f.DialogResult = Answer
+                If OnDialog IsNot Nothing Then OnDialog(f)
+                If f.Visible AndAlso f.DialogResult = DialogResult.None Then f.DialogResult = Answer
             End If
         Next
     End Sub

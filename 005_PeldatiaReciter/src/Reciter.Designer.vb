@@ -17,6 +17,6 @@ Partial Class Reciter
         Me.ShowInTaskbar = False
         Me.Text = FrResource.GetText("Reciter.Title")
         Me.TopMost = True
-        Me.ResumeLayout(False)
+        Me.ResumeLayout(True)
     End Sub
 End Class

@@ -145,7 +145,9 @@ Public Class Reciter
         ' MinimumSize (400, 24) is set after CreateBar returns, so any smaller width computed
         ' here is raised to 400.
         Me.Size = New Size(Bar.PreferredSize.Width + 38, 24)
+        If config.Rev_Width > 0 Then Me.Width = config.Rev_Width
 
+        Me.StartPosition = FormStartPosition.Manual
         Me.Location = config.Rev_Location
         Me.Bar.ResumeLayout()
     End Sub
@@ -278,6 +280,11 @@ Public Class Reciter
         ' leaves 230 for the scrolling word.
         ScrollContainer.Width = Me.Width - 170
         Bar.PerformLayout()
+    End Sub
+
+    Private Sub Reciter_Load(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
+        ' Under Mono the strip places its hosted control only once the window exists.
+        BarSizeChanged(Bar, e)
     End Sub
 
     Private Sub BarMouseEnter(ByVal sender As Object, ByVal e As EventArgs)
