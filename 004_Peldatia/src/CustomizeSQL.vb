@@ -263,9 +263,11 @@ Public Class CustomizeSQL
             sqlCmd.CommandText = "INSERT OR REPLACE INTO [app_config] (key, value) VALUES (@key, @value)"
             sqlCmd.Parameters.AddWithValue("key", "CurrentDefaultStudyCategory")
             sqlCmd.Parameters.AddWithValue("value", value)
-            sqlConn.Open()
+            ' Restore and sync set it inside their transaction, which holds the connection open.
+            Dim inTransaction As Boolean = sqlConn.State = ConnectionState.Open
+            If Not inTransaction Then sqlConn.Open()
             sqlCmd.ExecuteNonQuery()
-            sqlConn.Close()
+            If Not inTransaction Then sqlConn.Close()
         End Set
     End Property
 
@@ -474,7 +476,7 @@ Public Class CustomizeSQL
         Dim sr As SQLiteDataReader = sqlCmd.ExecuteReader()
         Dim reval As Integer = 0
         If sr.Read() Then reval = sr("rating")
-        sqlConn.Close()
+        sr.Close() : sqlConn.Close()
         Return reval
     End Function
 
@@ -963,6 +965,7 @@ Public Class CustomizeSQL
         Dim myXMLDoc As New Xml.XmlDocument
         myXMLDoc.XmlResolver = Nothing
         myXMLDoc.Load(fs)
+        fs.Close()
         ' The version is the first attribute of the first Peldatia_Backup element. PerformBackup
         ' writes BackupFileVersion as the only attribute. Versions other than "1.0" and "2.0"
         ' import categories but no list items.
@@ -1043,7 +1046,7 @@ Public Class CustomizeSQL
             reItem.ServerTimestamp = Now + New TimeSpan(24, 0, 0)
             Me.SqlSaveCategoryItem(reItem, False)
         Next
-        Dim sysDefaultCategoryName As Xml.XmlNode = doc.SelectSingleNode("/Peldatia_Backup/StudyCategory/DefaultCategory")
+        Dim sysDefaultCategoryName As Xml.XmlNode = doc.SelectSingleNode("/Peldatia_Backup/StudyCategory/@DefaultCategory")
         If Not sysDefaultCategoryName Is Nothing Then Me.CurrentDefaultStudyCategory = CLng(sysDefaultCategoryName.Value)
         ' The category cache is dropped so the next StudyCategory read reloads what was just
         ' imported.
@@ -1265,6 +1268,7 @@ Public Class CustomizeSQL
         Dim myXMLDoc As New Xml.XmlDocument
         myXMLDoc.XmlResolver = Nothing
         myXMLDoc.Load(fs)
+        fs.Close()
         Dim version As String = myXMLDoc.GetElementsByTagName("Peldatia_Backup")(0).Attributes(0).Value
 
         Try
