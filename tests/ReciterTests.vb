@@ -86,6 +86,7 @@ Public Class ReciterTests
 
     <Fact>
     Public Sub ReviewsTheStudyListsWithTheirExplanations()
+        IO.File.Delete(FrDBConstants.myUserAppDataPath & "/study.db")
         Dim store As New CustomizeSQL
         Dim idx As DBIndex = Nothing
         Using libs As New DicLibsWindows(Nothing, True)
@@ -205,9 +206,9 @@ Public Class ReciterTests
             Assert.Equal("1", SystemCtrl.RegReadData_User("Software\Francophonie\Dehelper\Miscellaneous", "WordList_RevAdded", Nothing))
             Click(f, "btnRunPeldatia")
             Assert.Equal("bonjour", SystemCtrl.RegReadData_User("Software\Francophonie\Eshelper\Miscellaneous", "rev_request", Nothing))
-            Dim before As Integer = KeyBars.Length
+            Dim before() As Integer = KeyBars.Select(Function(p) p.Id).ToArray
             Click(f, "btnRunScreenKey")
-            Assert.True(UiDriver.Pump(Function() KeyBars.Length > before))
+            Assert.True(UiDriver.Pump(Function() KeyBars.Any(Function(p) Not before.Contains(p.Id))))
             For Each p As Process In KeyBars
                 p.Kill()
             Next

@@ -182,10 +182,12 @@ Public Class StudyListTests
         Dim page As New StudyListSaveHTMLClass
         page.AddWord("maison", "n.f." & vbCrLf & "房子", "2024-01-01", 3)
         page.AddWord("monde", "世界", "2024-01-02", 1)
+        Dim folder As String = Environment.CurrentDirectory
         Using ui As New UiDriver With {.Answer = DialogResult.No}
             page.WriteFile(file)
             Assert.Single(ui.Messages)
         End Using
+        Environment.CurrentDirectory = folder
         Dim html As String = IO.File.ReadAllText(file, Text.Encoding.UTF8)
         Assert.Contains("<tr><td>1</td><td>maison</td><td>n.f.<BR>房子</td><td>2024-01-01</td><td>3</td></tr><tr><td>2</td><td>monde</td>", html)
         Assert.Contains("共 2 个单词", html)
