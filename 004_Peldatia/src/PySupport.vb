@@ -17,7 +17,7 @@ Public Class PySupport
 
         hzTOpy = New StringDictionary()
 
-        Dim sr As System.IO.StreamReader = New System.IO.StreamReader(New System.IO.FileStream("D:\QuaveFen\Peldatia\SourceCodes\_DicBuilder\bin\PySupport\PyMix.txt", System.IO.FileMode.Open, System.IO.FileAccess.Read), System.Text.Encoding.UTF8)
+        Dim sr As System.IO.StreamReader = New System.IO.StreamReader(New System.IO.FileStream(FrDataBase.FrDBConstants.ApplicationPath & "\PySupport\PyMix.txt", System.IO.FileMode.Open, System.IO.FileAccess.Read), System.Text.Encoding.UTF8)
         Dim strData As String = sr.ReadToEnd()
 
         Dim i As Integer

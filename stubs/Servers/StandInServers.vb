@@ -42,7 +42,7 @@ Module StandInServers
             Dim req As HttpListenerRequest = ctx.Request
             Dim form As Specialized.NameValueCollection = HttpUtility.ParseQueryString(New StreamReader(req.InputStream, Encoding.UTF8).ReadToEnd)
             Dim query As Specialized.NameValueCollection = req.QueryString
-            Dim route As String = req.Url.Host.ToLowerInvariant & req.Url.AbsolutePath
+            Dim route As String = (req.Url.Host & req.Url.AbsolutePath).ToLowerInvariant
             Dim text As String = Nothing
             Select Case True
                 Case route = "api.dict-bridge.example/api/v2/translation/getconfig"
