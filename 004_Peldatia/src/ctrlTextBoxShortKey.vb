@@ -12,7 +12,7 @@ Public Class ctrlTextBoxShortKey
       m_KeyData = Keys.Control
     ElseIf e.KeyData = (Keys.ShiftKey Or Keys.Shift) Then
       m_KeyData = Keys.Shift
-    ElseIf e.KeyData = (Keys.ControlKey Or Keys.Alt) Then
+    ElseIf e.KeyData = (Keys.Menu Or Keys.Alt) Then
       m_KeyData = Keys.Alt
     Else
       m_KeyData = e.KeyData
