@@ -120,6 +120,8 @@ Public Class SyncManager
                 Dim myHttpWebResponse As HttpWebResponse = CType(request.EndGetResponse(asynchronousResult), HttpWebResponse)
                 Dim reader As StreamReader = New StreamReader(myHttpWebResponse.GetResponseStream)
                 Dim result As String = reader.ReadToEnd
+                ' Closing the response frees its connection; the client keeps only two per server.
+                reader.Close()
                 If ParseSyncXML(result) = True Then
                     RaiseEvent SyncCompleted(True, Nothing)
                     SendMsgToListMng()

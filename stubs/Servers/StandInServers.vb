@@ -40,7 +40,8 @@ Module StandInServers
         Dim status As Integer = 200, type As String = "text/plain; charset=utf-8", body() As Byte = Nothing
         Try
             Dim req As HttpListenerRequest = ctx.Request
-            Dim form As Specialized.NameValueCollection = HttpUtility.ParseQueryString(New StreamReader(req.InputStream, Encoding.UTF8).ReadToEnd)
+            Dim raw As String = New StreamReader(req.InputStream, Encoding.UTF8).ReadToEnd
+            Dim form As Specialized.NameValueCollection = HttpUtility.ParseQueryString(raw)
             Dim query As Specialized.NameValueCollection = req.QueryString
             Dim route As String = (req.Url.Host & req.Url.AbsolutePath).ToLowerInvariant
             Dim text As String = Nothing
@@ -56,8 +57,8 @@ Module StandInServers
                     text = LitJson.JsonMapper.ToJson(New String()() {New String() {"[" & form("tl") & "] " & form("text"), form("text")}})
                 Case route = "api.dict-bridge.example/api/v2/translation/parseresult"
                     type = "application/json"
-                    Dim raw As LitJson.JsonData = LitJson.JsonMapper.ToObject(form("result"))
-                    text = LitJson.JsonMapper.ToJson(New Dictionary(Of String, String) From {{"transResult", CStr(raw(0)(0)).Replace("¿", vbCrLf)}})
+                    Dim reply As LitJson.JsonData = LitJson.JsonMapper.ToObject(form("result"))
+                    text = LitJson.JsonMapper.ToJson(New Dictionary(Of String, String) From {{"transResult", CStr(reply(0)(0)).Replace("¿", vbCrLf)}})
                 Case route = "www.selvafen.com/activate/activateproduct.aspx"
                     text = ""
                 Case route = "www.selvafen.com/product/error_report.aspx"
@@ -83,8 +84,10 @@ Module StandInServers
                     If text Is Nothing Then status = 401 : text = "{""error"":""wrong user name or password""}"
                 Case route = "api.dictsync.example/api/v2/customize/sync"
                     type = "text/xml; charset=utf-8"
-                    text = Sync(req.Headers("Authorization"), form("msg"))
-                    If text Is Nothing Then status = 401 : text = "unauthorized"
+                    ' The sync client posts its Base64 message without URL-encoding it.
+                    text = Sync(req.Headers("Authorization"), raw.Substring(raw.IndexOf("msg=") + 4))
+                    ' 403, not 401: Mono's client waits to resend a posted body on 401.
+                    If text Is Nothing Then status = 403 : text = "unauthorized"
                 Case route = "www.dictionary-updates.example/update/_updateinfo.es.v10.xml"
                     type = "text/xml; charset=utf-8"
                     text = UpdateInfo()
@@ -132,12 +135,15 @@ Module StandInServers
     ''' A picture of the word, in a colour that tells the pictures apart.
     ''' </summary>
     Private Function Picture(ByVal word As String, ByVal n As Integer) As Byte()
-        Using bmp As New Bitmap(200, 120), g As Graphics = Graphics.FromImage(bmp), ms As New MemoryStream
-            g.Clear(If(n = 1, Color.LightSteelBlue, Color.Khaki))
-            g.DrawString(word, New Font(FontFamily.GenericSansSerif, 18), Brushes.Black, 10, 40)
-            bmp.Save(ms, Imaging.ImageFormat.Png)
-            Return ms.ToArray
-        End Using
+        ' One at a time: libgdiplus does not draw text from two threads at once.
+        SyncLock SyncDoc
+            Using bmp As New Bitmap(200, 120), g As Graphics = Graphics.FromImage(bmp), ms As New MemoryStream
+                g.Clear(If(n = 1, Color.LightSteelBlue, Color.Khaki))
+                g.DrawString(word, New Font(FontFamily.GenericSansSerif, 18), Brushes.Black, 10, 40)
+                bmp.Save(ms, Imaging.ImageFormat.Png)
+                Return ms.ToArray
+            End Using
+        End SyncLock
     End Function
 
     ''' <summary>

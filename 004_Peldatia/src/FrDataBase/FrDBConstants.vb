@@ -13,12 +13,13 @@ Public Class FrDBConstants
     End Property
 
     ''' <summary>
-    ''' Per-user data folder (study.db, Configuration_rev.dat, RevWLTmp.dic, thumbs), created if absent.
+    ''' Per-user data folder (study.db, Configuration_rev.dat, RevWLTmp.dic, thumbs\), created with its
+    ''' thumbs folder if absent.
     ''' </summary>
     Public Shared ReadOnly Property myUserAppDataPath() As String
         Get
             Dim p As String = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "Peldatia")
-            IO.Directory.CreateDirectory(p)
+            IO.Directory.CreateDirectory(IO.Path.Combine(p, "thumbs"))
             Return p
         End Get
     End Property
