@@ -98,6 +98,7 @@ Public Class ParlerTests
             Assert.True(head(0) = &HFF AndAlso (head(1) And &HE0) = &HE0 OrElse Text.Encoding.ASCII.GetString(head) = "ID3")
             Assert.True(New IO.FileInfo(file).Length > 1000)
         End Using
+        IO.File.Delete(file)
     End Sub
 
     <Fact>
@@ -246,6 +247,13 @@ Public Class ParlerTests
                 Assert.Equal({"frmREG"}, ui.Dialogs.ToArray)
                 Assert.Equal(9, CInt(SystemCtrl.RegReadData_User(key, "TimesLeft3", Nothing)))
             End Using
+            Using ui As New UiDriver(), reg As New frmREG
+                reg.Show()
+                reg.tbLicense.Text = "XABCDE-FGHIJ-KLMNO-PQR"
+                reg.btnRegister.PerformClick()
+                Assert.Equal({"注册码无效，请检查后重新输入。"}, ui.Messages.ToArray)
+            End Using
+            Assert.Equal("", SystemCtrl.RegReadData_User("Software\Francophonie\Eshelper\Customer Info", "SerialCode", ""))
         Finally
             SystemCtrl.RegDeleteKey_User(key, "TimesLeft3")
         End Try

@@ -283,8 +283,11 @@ Public Class Reciter
     End Sub
 
     Private Sub Reciter_Load(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
-        ' Under Mono the strip places its hosted control only once the window exists.
+        ' Under Mono the strip places its hosted control only once the window exists, and the
+        ' control's label appears only when the control is shown again after that.
         BarSizeChanged(Bar, e)
+        ScrollWord.Hide()
+        ScrollWord.Show()
     End Sub
 
     Private Sub BarMouseEnter(ByVal sender As Object, ByVal e As EventArgs)
