@@ -128,13 +128,13 @@ Public Class ReciterTests
             Assert.Equal("    aimer ： 爱", sw.WordLb1.Text)
             Click(f, "btnForward")
             Assert.Equal("    bonjour ： 你好", sw.WordLb1.Text)
-            sw.ResumeScroll(True)
+            UiDriver.Invoke(sw, "ctrlScrollWord_MouseLeave", sw, EventArgs.Empty)
             Assert.False(sw.t.Enabled)
             Click(f, "btnPause")
             Assert.True(sw.t.Enabled)
-            sw.SuspendScroll(True)
+            UiDriver.Invoke(sw, "ctrlScrollWord_MouseEnter", sw.WordLb1, EventArgs.Empty)
             Assert.False(sw.t.Enabled)
-            sw.ResumeScroll(True)
+            UiDriver.Invoke(sw, "ctrlScrollWord_MouseLeave", sw.WordLb1, EventArgs.Empty)
             Assert.True(sw.t.Enabled)
         End Using
     End Sub
@@ -175,6 +175,18 @@ Public Class ReciterTests
     End Sub
 
     <Fact>
+    Public Sub SettingsDialogBrowsesForAWordFileAtTheLastEntry()
+        Using ui As New UiDriver, s As New Peldatia.Reciter.Recite_Setting
+            ui.FileName = RevFile
+            s.Show()
+            s.cbFile.SelectedIndex = 4
+            Assert.True(UiDriver.Pump(Function() s.cbFile.Text = RevFile))
+            Assert.Equal("词库内容： sample words", s.lbInfo.Text)
+            Assert.False(s.cbSortType.Enabled)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SpeaksEachWordWithTheSettingsVoice()
         Dim main As New Configuration With {.Speak_SpeechSpeed = 4, .Speak_Volume = -40}
         Configuration.SaveConfiguration(main)
@@ -206,6 +218,9 @@ Public Class ReciterTests
             Assert.Equal("1", SystemCtrl.RegReadData_User("Software\Francophonie\Dehelper\Miscellaneous", "WordList_RevAdded", Nothing))
             Click(f, "btnRunPeldatia")
             Assert.Equal("bonjour", SystemCtrl.RegReadData_User("Software\Francophonie\Eshelper\Miscellaneous", "rev_request", Nothing))
+            Click(f, "btnForward")
+            UiDriver.Invoke(Scroll(f), "WordLb1_Click", Scroll(f).WordLb1, EventArgs.Empty)
+            Assert.Equal("finir", SystemCtrl.RegReadData_User("Software\Francophonie\Eshelper\Miscellaneous", "rev_request", Nothing))
             Dim before() As Integer = KeyBars.Select(Function(p) p.Id).ToArray
             Click(f, "btnRunScreenKey")
             Assert.True(UiDriver.Pump(Function() KeyBars.Any(Function(p) Not before.Contains(p.Id))))
