@@ -39,7 +39,7 @@ Public Class ParlerTests
             f.tbContent.Text = "Bonjour le monde"
             Dim highlighted As New List(Of String)
             AddHandler Tts(f).OnWordPosChanged, Sub(p, l) highlighted.Add(f.tbContent.Text.Substring(p, l))
-            f.btnSpeak.PerformClick()
+            UiDriver.Invoke(f, "FormSpeechMain_KeyDown", f, New KeyEventArgs(Keys.Control Or Keys.P))
             Assert.True(UiDriver.Pump(Function() Not f.btnSpeak.Enabled))
             Assert.True(f.btnPause.Enabled AndAlso f.btnStop.Enabled)
             Assert.True(UiDriver.Pump(Function() f.btnSpeak.Enabled))
@@ -54,7 +54,7 @@ Public Class ParlerTests
         Using f As New FormSpeechMain
             f.Show()
             f.tbContent.Text = String.Join(" ", Enumerable.Repeat("Guten Morgen, wie geht es dir heute?", 6))
-            f.btnSpeak.PerformClick()
+            ContextItem(f, "btnSpeak").PerformClick()
             Assert.True(UiDriver.Pump(Function() f.btnPause.Enabled))
             f.btnPause.PerformClick()
             Assert.True(f.btnPause.Checked)
