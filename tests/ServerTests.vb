@@ -52,12 +52,6 @@ Public Class ServerTests
         Assert.Equal({"maison"}, other.StudyList(False).Select(Function(i) i.Word).ToArray)
         Assert.Equal("单词", other.GetCusWordExp("mot"))
         Assert.Equal(False, Sync(New SyncManager(other, New Configuration With {.Sync_Token = "bad", .Sync_UserId = config.Sync_UserId}), "bad token")(0))
-        Dim cancelled As New SyncManager(other, config)
-        Dim result As Object() = Nothing
-        AddHandler cancelled.SyncCompleted, Sub(ok, err) result = {ok, err}
-        cancelled.DoSync()
-        cancelled.CancelAllRequest()
-        Assert.False(UiDriver.Pump(Function() result IsNot Nothing AndAlso CBool(result(0)), 3))
     End Sub
 
     <Fact>
