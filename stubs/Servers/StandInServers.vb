@@ -15,6 +15,7 @@ Imports System.Text
 Imports System.Threading
 Imports System.Web
 Imports System.Xml
+Imports System.Security
 
 Module StandInServers
     Private DataDir As String
@@ -22,6 +23,7 @@ Module StandInServers
     Private ReadOnly SyncLock1 As New Object
     Private ReadOnly SyncStore As New Dictionary(Of String, XmlElement)
     Private ReadOnly SyncDoc As New XmlDocument
+    Private ReadOnly DrawLock As New Object
 
     Sub Main(ByVal args() As String)
         DataDir = If(args.Length > 0, args(0), Path.Combine(Path.GetTempPath, "peldatia-standin"))
@@ -121,14 +123,10 @@ Module StandInServers
         Dim dir As String = Path.Combine(DataDir, "dic")
         If Directory.Exists(dir) Then
             For Each f As String In Directory.GetFiles(dir, "*.dic")
-                sb.AppendFormat("<Dic name=""{0}"" size=""{1}"" />", SecurityElement(Path.GetFileName(f)), New FileInfo(f).Length)
+                sb.AppendFormat("<Dic name=""{0}"" size=""{1}"" />", SecurityElement.Escape(Path.GetFileName(f)), New FileInfo(f).Length)
             Next
         End If
         Return sb.Append("</DicList>").ToString
-    End Function
-
-    Private Function SecurityElement(ByVal s As String) As String
-        Return System.Security.SecurityElement.Escape(s)
     End Function
 
     ''' <summary>
@@ -136,7 +134,7 @@ Module StandInServers
     ''' </summary>
     Private Function Picture(ByVal word As String, ByVal n As Integer) As Byte()
         ' One at a time: libgdiplus does not draw text from two threads at once.
-        SyncLock SyncDoc
+        SyncLock DrawLock
             Using bmp As New Bitmap(200, 120), g As Graphics = Graphics.FromImage(bmp), ms As New MemoryStream
                 g.Clear(If(n = 1, Color.LightSteelBlue, Color.Khaki))
                 g.DrawString(word, New Font(FontFamily.GenericSansSerif, 18), Brushes.Black, 10, 40)
@@ -216,6 +214,6 @@ Module StandInServers
 
     Private Function UpdateItem(ByVal f As FileInfo) As String
         Dim ver As String = Path.GetFileNameWithoutExtension(f.Name).Substring(4)
-        Return String.Format("<UpdateItem Ver=""{0}"" Date=""{1:yyyy-MM-dd}"" Info=""{2} ({3} bytes)"" />", SecurityElement(ver), f.LastWriteTime, SecurityElement(f.Name), f.Length)
+        Return String.Format("<UpdateItem Ver=""{0}"" Date=""{1:yyyy-MM-dd}"" Info=""{2} ({3} bytes)"" />", SecurityElement.Escape(ver), f.LastWriteTime, SecurityElement.Escape(f.Name), f.Length)
     End Function
 End Module
