@@ -211,6 +211,10 @@ Public Class ctrlScrollWord
       If WordLb1.Location.X + WordLb1.Size.Width < 0 Then
         If WordList.Count = 0 Then
           FillWordList()
+        ElseIf CurrentIdx = WordList.Count - 1 Then
+          CurrentIdx = 0
+        Else
+          CurrentIdx = CurrentIdx + 1
         End If
         Dim CurrentWordLine As RevWordListItem = WordList(CurrentIdx)
         WordLb1.Text = "    " & CurrentWordLine.Word & " ： " & CurrentWordLine.Exp(_config.Rev_CuttentDicEncrypted)
@@ -222,11 +226,6 @@ Public Class ctrlScrollWord
           WordLb1.Left = 10
         Else
           WordLb1.Left = Me.Width
-        End If
-        If CurrentIdx = WordList.Count - 1 Then
-          CurrentIdx = 0
-        Else
-          CurrentIdx = CurrentIdx + 1
         End If
       End If
     Else
