@@ -129,7 +129,7 @@ Public Class ParlerTests
     End Sub
 
     <Fact>
-    Public Sub TranslateTheTextOrTheSelection()
+    Public Sub TranslateTheTextOrTheSelectionFromTheRightClickMenu()
         Using f As New FormSpeechMain
             f.Show()
             f.tbContent.Text = "Bonjour le monde"
@@ -139,6 +139,11 @@ Public Class ParlerTests
             Assert.Equal("[zh-CN] Bonjour le monde", f.tbTrans.Text)
             f.tbContent.Select(8, 8)
             f.comboLanguage.SelectedIndex = 3
+            ' A right-click ends in WM_CONTEXTMENU to the box. Mono first opens, in a modal loop, the
+            ' menu it keeps in context_menu (a TextBox's own edit menu, hidden from ContextMenu).
+            Assert.Null(GetType(Control).GetField("context_menu", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f.tbContent))
+            UiDriver.Invoke(f.tbContent, "WndProc", Message.Create(f.tbContent.Handle, &H7B, f.tbContent.Handle, New IntPtr(-1)))
+            Assert.True(UiDriver.Pump(Function() f.tbContent.ContextMenuStrip.Visible, 5))
             ContextItem(f, "btnTransSel").PerformClick()
             Assert.True(UiDriver.Pump(Function() f.tbTrans.Text = "[en] le monde"))
         End Using

@@ -228,6 +228,8 @@ Public Class FormSpeechMain    '系统主表单
         subBar.Items.Add(New ToolStripSeparator)
         subBar.Items.Add(CreateNewBtn("btnTrans", FrResource.GetText("Parler.BtnTrans"), "快捷键 Ctrl + Enter", "translate.png", True))
         tbContent.ContextMenuStrip = contextMenuMain
+        ' Under Mono a TextBox keeps an edit menu of its own, which opens instead of the strip.
+        tbContent.ContextMenu = Nothing
 
         Me.Controls.Add(bar)
         SplitContainer1.Panel2.Controls.Add(tbTrans)
