@@ -38,6 +38,7 @@ Public Class ServerTests
         Dim store As New CustomizeSQL
         store.AddStudyListItem(New DBIndex(DBEnums.RecordItem_TYPE.DIC_Item, "maison"), 3, store.CurrentDefaultStudyCategory)
         store.AddCusWord("mot", "单词")
+        store.AddCusWord("nom", "名字")
         Dim manager As New SyncManager(store, config)
         Assert.Equal(False, Login(manager, user, "")(0))
         Assert.Equal(True, Login(manager, user, "secret")(0))
@@ -52,6 +53,19 @@ Public Class ServerTests
         Assert.Equal({"maison"}, other.StudyList(False).Select(Function(i) i.Word).ToArray)
         Assert.Equal("单词", other.GetCusWordExp("mot"))
         Assert.Equal(False, Sync(New SyncManager(other, New Configuration With {.Sync_Token = "bad", .Sync_UserId = config.Sync_UserId}), "bad token")(0))
+
+        ' Removals and a changed custom word reach the server once, and from it a third store.
+        other.UpdateStudyListRating(New DBIndex(DBEnums.RecordItem_TYPE.DIC_Item, "maison"), 0, Nothing, Nothing)
+        other.AddCusWord("mot", "词")
+        other.AddCusWord("nom", "名")
+        other.RemoveCuswordItem("nom")
+        Assert.Equal(True, Sync(New SyncManager(other, config), "changes")(0))
+        Assert.Empty(other.CusWordList(True))
+        IO.File.Delete(FrDBConstants.myUserAppDataPath & "/study.db")
+        Dim third As New CustomizeSQL
+        Assert.Equal(True, Sync(New SyncManager(third, config), "third store")(0))
+        Assert.Empty(third.StudyList(False))
+        Assert.Equal({"词"}, third.CusWordList(False).Select(Function(i) i.userExp).ToArray)
     End Sub
 
     <Fact>

@@ -36,9 +36,13 @@ Public Class StudyListTests
         legacy.LoadLists()
         legacy.AddStudyList(Word("maison"), 3, 0)
         legacy.AddHighLight(Word("monde"), "ab", "255")
+        legacy.StudyCategory.Add(New StudyCategoryItem("旧分类", 7))
+        legacy.AddStudyList(Word("livre"), 2, 7)
+        legacy.RemoveCategory(7)
         legacy.SaveLists()
         Dim store As New CustomizeSQL
         Assert.Equal({"maison"}, Words(store.StudyList(False)))
+        Assert.DoesNotContain(store.StudyCategory, Function(c) c.Name = "旧分类")
         Assert.Equal("YWI=@255", store.AnnoList(False).Single.LegacyHighlight)
         Assert.False(IO.File.Exists(Data & "Lists.bin"))
         Assert.True(IO.File.Exists(Data & "Lists.bin.old"))
@@ -74,6 +78,7 @@ Public Class StudyListTests
         Dim html As New RecordingHtml
         Using tray As New NotifyIcon
             store.UpdateStudyListRating(Word("zebre"), 2, html, tray)
+            Assert.Contains(Application.OpenForms.Cast(Of Form), Function(b) b.Text = "单词 zebre 已添加到生词本，生词本中现有 1 个单词。")
             store.UpdateStudyListRating(Word("aimer"), 5, html, tray)
             store.UpdateStudyListRating(Word("zebre"), 4, html, tray)
             Dim item As New CustomizeListItemSQL(Word("maison")) With {.Rating = 1, .ItemAddtime = New DateTime(2020, 1, 1)}
@@ -111,8 +116,9 @@ Public Class StudyListTests
         store.RemoveAnnoListItem(Word("maison"))
         Assert.Empty(store.AnnoList(False))
 
-        store.AddCusWord("mot", "单词")
+        store.AddCusWord("mot", "词")
         store.AddCusWord("nom", "名字")
+        store.AddCusWord("mot", "单词")
         Assert.Equal("单词", store.GetCusWordExp("MOT"))
         Assert.Equal({"mot"}, store.GetCusWordList("m", "n").ToArray)
         store.RemoveCuswordItem("mot")

@@ -58,6 +58,7 @@ Public Class CustomizeSQL
             "CREATE UNIQUE INDEX idx_media_uuid ON media_info(uuid); " & _
             "CREATE UNIQUE INDEX idx_study_item ON cus_studyrate(word,record_type); " & _
             "CREATE UNIQUE INDEX idx_anno_item ON cus_annotation(word,record_type); " & _
+            "CREATE UNIQUE INDEX idx_cusword_item ON cus_cusword(word); " & _
             "CREATE INDEX idx_media_channel ON media_info(channel_id); " & _
             "CREATE INDEX idx_media_create_time ON media_info(res_create_time); " & _
             "CREATE INDEX idx_sync_history ON cus_history(local_update, deleted); " & _
@@ -149,6 +150,7 @@ Public Class CustomizeSQL
         reitem.Name = item.Name
         reitem.CategoryId = item.Id
         reitem.ItemAddtime = item.AddDate
+        reitem.Tombstone = item.IsItemDeleted
         Return reitem
     End Function
 
@@ -159,6 +161,7 @@ Public Class CustomizeSQL
         reitem.CategoryTagLine = item.CategoryTagLine
         reitem.userExp = item.CusExp
         reitem.ItemAddtime = item.AddDate
+        reitem.Tombstone = item.IsItemDeleted
         If listType = CustomizeListType.AnnoList Then
             reitem.Note = item.CusExp
             For i As Integer = 0 To item.HighLightStr.Count - 1
@@ -530,7 +533,8 @@ Public Class CustomizeSQL
             Dim sqlCmd As SQLiteCommand = sqlConn.CreateCommand()
             ' Rows with a NULL category_tag or an empty word are left out.
             sqlCmd.CommandText = "SELECT * FROM [cus_studyrate] WHERE deleted = 0 AND category_tag is not NULL"
-            If updateOnly Then sqlCmd.CommandText &= " AND local_update = 1"
+            ' The changed items include removals, which are sent as tombstones.
+            If updateOnly Then sqlCmd.CommandText = "SELECT * FROM [cus_studyrate] WHERE category_tag is not NULL AND local_update = 1"
             sqlCmd.CommandText &= " ORDER BY word"
             sqlConn.Open()
             Dim sr As SQLiteDataReader = sqlCmd.ExecuteReader()
@@ -562,6 +566,7 @@ Public Class CustomizeSQL
         ' Highlights are stored as Base64 of the UTF-8 text.
         cusitem.HighlightLine = Text.Encoding.UTF8.GetString(Convert.FromBase64String(sr("highlight").ToString()))
         cusitem.LegacyHighlight = sr("legacy_highlight").ToString()
+        cusitem.Tombstone = CBool(sr("deleted"))
         cusitem.ItemAddtime = SyncItemBase.DateTimeFromPTime(PTimeText(sr, "time_stamp"))
         cusitem.LocalTimestamp = SyncItemBase.DateTimeFromPTime(PTimeText(sr, "local_timestamp"))
         cusitem.ServerTimestamp = SyncItemBase.DateTimeFromPTime(PTimeText(sr, "server_timestamp"))
@@ -673,7 +678,7 @@ Public Class CustomizeSQL
         Get
             Dim sqlCmd As SQLiteCommand = sqlConn.CreateCommand
             sqlCmd.CommandText = "SELECT * FROM [cus_annotation] WHERE deleted = 0"
-            If updateOnly Then sqlCmd.CommandText &= " AND local_update = 1"
+            If updateOnly Then sqlCmd.CommandText = "SELECT * FROM [cus_annotation] WHERE local_update = 1"
             sqlCmd.CommandText &= " ORDER BY word"
             sqlConn.Open()
             Dim sr As SQLiteDataReader = sqlCmd.ExecuteReader()
@@ -701,6 +706,7 @@ Public Class CustomizeSQL
         cusitem.userExp = sr("exp").ToString()
         ' cus_cusword has no record_type column, so every custom word is typed as CUSTOMDIC_Item.
         cusitem.dbidx.RecordType = FrDataBase.DBEnums.RecordItem_TYPE.CUSTOMDIC_Item
+        cusitem.Tombstone = CBool(sr("deleted"))
         cusitem.ItemAddtime = SyncItemBase.DateTimeFromPTime(PTimeText(sr, "time_stamp"))
         cusitem.LocalTimestamp = SyncItemBase.DateTimeFromPTime(PTimeText(sr, "local_timestamp"))
         cusitem.ServerTimestamp = SyncItemBase.DateTimeFromPTime(PTimeText(sr, "server_timestamp"))
@@ -737,7 +743,7 @@ Public Class CustomizeSQL
         Get
             Dim cmd As SQLiteCommand = sqlConn.CreateCommand
             cmd.CommandText = "SELECT * FROM [cus_cusword] WHERE deleted = 0"
-            If updateOnly Then cmd.CommandText &= " AND local_update = 1"
+            If updateOnly Then cmd.CommandText = "SELECT * FROM [cus_cusword] WHERE local_update = 1"
             sqlConn.Open()
             Dim sr As SQLiteDataReader = cmd.ExecuteReader()
             Dim reList As New List(Of CustomizeListItemSQL)
