@@ -243,6 +243,11 @@ Public Class TextHelperTests
         Dim rev As ClsRevData.RevStructure = New ClsRevData().AssignRevStructure(line)
         Assert.Equal({"ClsRevData", "解释", "7"}, {rev.Word, rev.Exp, CStr(rev.ID)})
         Assert.Equal(0, New ClsRevData().AssignRevStructure("a'b").ID)
+        Dim chinese As String = "学习汉语"
+        SystemCtrl.GetBig5(chinese)
+        Assert.Equal("學習漢語", chinese)
+        SystemCtrl.GetGB(chinese)
+        Assert.Equal("学习汉语", chinese)
     End Sub
 
     <Fact>

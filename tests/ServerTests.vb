@@ -147,7 +147,12 @@ Public Class ServerTests
         End Using
         Assert.Equal(1, IO.File.ReadAllLines(ServerData & "/error_reports.txt").Count(Function(l) l.StartsWith("jfJhjOMhUh")))
         Assert.Equal("error", SystemCtrl.PostDataToServer("x=1", "http://127.0.0.1:9/"))
-        Assert.Equal(&H89, SystemCtrl.DownloadWebDataSync("http://api.evviria.com/images/1/livre.png")(0))
+        ' Each answer is closed: the third request to one server does not wait for a connection.
+        For i As Integer = 1 To 3
+            Assert.Equal(&H89, SystemCtrl.DownloadWebDataSync("http://api.evviria.com/images/1/livre.png")(0))
+            Assert.True(SystemCtrl.SendWebReport("rapport " & i, "a@b.c"))
+            Assert.Equal("", SystemCtrl.GetREGKeyOnline("XABCDE-FGHIJ-KLMNO-PQR", True))
+        Next
         Assert.Null(SystemCtrl.DownloadWebDataSync("http://127.0.0.1:9/none"))
     End Sub
 End Class

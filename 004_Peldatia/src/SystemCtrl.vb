@@ -382,6 +382,8 @@ Public Class SystemCtrl
             Dim responseStream As Stream = response.GetResponseStream
             Dim ms As New MemoryStream
             responseStream.CopyTo(ms)
+            ' Closing the response frees its connection; the client keeps only two per server.
+            response.Close()
             Dim buffer() As Byte = ms.ToArray
 
             Return buffer
@@ -438,6 +440,7 @@ Public Class SystemCtrl
             Dim readStream As Stream = serverResponse.GetResponseStream
             Dim readStreamReader As New StreamReader(readStream)
             rData = readStreamReader.ReadToEnd
+            serverResponse.Close()
             Return rData
         Catch ex As Exception
             Return "error"
@@ -741,6 +744,7 @@ Public Class SystemCtrl
             Dim responseReader As IO.StreamReader = New IO.StreamReader(responseStream)
             Dim serialCode As String
             serialCode = responseReader.ReadToEnd
+            response.Close()
             Return serialCode
         Catch webex As Net.WebException
             If (Not (Silent)) Then
