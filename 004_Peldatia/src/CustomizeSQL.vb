@@ -236,8 +236,8 @@ Public Class CustomizeSQL
 
     Function SqlDeleteStudyListItem(ByVal dbidx As FrDataBase.DBIndex) As Boolean
         Dim sqlCmd As SQLiteCommand = sqlConn.CreateCommand()
-        ' The row is kept as a tombstone with local_update set. Reads filter on deleted = 0, and a
-        ' later save of the same word and type replaces it.
+        ' The row is kept as a tombstone with local_update set, so the next sync sends the removal.
+        ' The lists read only deleted = 0, and a later save of the same word and type replaces it.
         sqlCmd.CommandText = "UPDATE [cus_studyrate] SET deleted = 1, local_update = 1, local_timestamp = @local_timestamp WHERE word = @word COLLATE NOCASE AND record_type = @record_type"
         sqlCmd.Parameters.AddWithValue("@word", dbidx.Word)
         sqlCmd.Parameters.AddWithValue("@record_type", dbidx.RecordType)
