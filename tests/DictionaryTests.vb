@@ -215,6 +215,7 @@ Public Class TextHelperTests
     Public Sub WordEndsAreRemovedIntoSuggestions()
         Assert.Equal({"heureux|阴性变化", "heureuse|复数变化"}, NormalizeFr.RemoveWordEnd("heureuses").Select(Function(n) n.Word & "|" & n.Ifo).Take(2).ToArray)
         Assert.Equal("cheval|复数变化", NormalizeFr.RemoveWordEnd("chevaux").Select(Function(n) n.Word & "|" & n.Ifo).First)
+        Assert.Equal({"émail", "mal"}, {"émaux", "maux"}.Select(Function(w) NormalizeFr.RemoveWordEnd(w).First.Word).ToArray)
         Assert.Contains("aime", NormalizeFr.RemoveWordEnd("aimées").Select(Function(n) n.Word))
     End Sub
 

@@ -38,7 +38,9 @@ namespace Peldatia
             OrgWord = BakWord;
 
             //复数特殊
-            if ("baux  coraux  emaux  émaux  soupiraux  travaux  vantaux  vitraux  ".Contains(OrgWord))
+            // The list starts with the two spaces that end each word, so only a whole listed word
+            // matches ("maux" is not "emaux").
+            if ("  baux  coraux  emaux  émaux  soupiraux  travaux  vantaux  vitraux  ".Contains("  " + OrgWord))
             {
                 OrgWord = OrgWord.Replace("aux  ", "ail  ");
             }
