@@ -97,6 +97,14 @@ Public Class ParlerTests
             Dim head() As Byte = IO.File.ReadAllBytes(file).Take(3).ToArray
             Assert.True(head(0) = &HFF AndAlso (head(1) And &HE0) = &HE0 OrElse Text.Encoding.ASCII.GetString(head) = "ID3")
             Assert.True(New IO.FileInfo(file).Length > 1000)
+            ' A conversion that ends before its dialog is shown is still reported.
+            ui.Messages.Clear()
+            ui.AnswerOtherDialogs = True
+            Using con As New FrmConverting(Tts(f), file, "Salut")
+                Threading.Thread.Sleep(2000)
+                con.ShowDialog()
+            End Using
+            Assert.Equal({FrResource.GetText("Config.Speech.Mp3Ok")}, ui.Messages.ToArray)
         End Using
         IO.File.Delete(file)
     End Sub

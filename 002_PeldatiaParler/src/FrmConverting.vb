@@ -9,8 +9,9 @@ Partial Public Class FrmConverting
         InitializeComponent()
         myTTS = tts
         AddHandler myTTS.OnConvertFinish, AddressOf Me.OnMp3Ok
-        ' The handler is attached first so that a conversion which finishes at once still reaches
-        ' OnMp3Ok.
+        ' The handler is attached and the window handle made first, so that a conversion which
+        ' finishes before the dialog shows still reaches OnMp3Ok and can be marshalled to it.
+        CreateHandle()
         myTTS.StartSaveToMp3(loc, s)
 
     End Sub
