@@ -381,8 +381,8 @@ Public Class FormSpeechMain    '系统主表单
                     tbContent.Font = fd.Font
                     tbTrans.Font = fd.Font
                     config.Parler_Font = fd.Font
-                    fd.Dispose()
                 End If
+                fd.Dispose()
         End Select
 
         SystemCtrl.RegWriteData_User("SOFTWARE\Microsoft\Speech\Voices\Tokens\FRTTS", "Frequency", "11")
@@ -390,7 +390,7 @@ Public Class FormSpeechMain    '系统主表单
     End Sub
 
     Private Sub StartTranslation(ByVal t As String)
-        If t = Nothing Then tbTrans.Text = FrResource.GetText("Parler.TransNull")
+        If t = Nothing Then tbTrans.Text = FrResource.GetText("Parler.TransNull") : Return
         ' The Translation object is created once, so the callback handler is attached only once
         ' and updates are not duplicated.
         If myTrans Is Nothing Then
