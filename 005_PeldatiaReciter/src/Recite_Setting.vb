@@ -29,16 +29,15 @@ Public Class Recite_Setting
 
         If (dialog.ShowDialog() = Windows.Forms.DialogResult.OK) Then
             Try
-                Dim strm As System.IO.StreamReader = New System.IO.StreamReader(New System.IO.FileStream(dialog.FileName, IO.FileMode.Open, IO.FileAccess.Read))
-                Dim s As String = strm.ReadLine()
-                Dim itms As String() = s.Split("@"c)
-                ' The first line must hold three '@'-separated fields, with the description
-                ' second. An empty file lands in the Catch.
-                If (itms.Length = 3) Then
-                    lbInfo.Text = "词库内容： " + itms(1)
-                End If
-
-                strm.Close()
+                Using strm As System.IO.StreamReader = New System.IO.StreamReader(New System.IO.FileStream(dialog.FileName, IO.FileMode.Open, IO.FileAccess.Read))
+                    Dim s As String = strm.ReadLine()
+                    Dim itms As String() = s.Split("@"c)
+                    ' The first line must hold three '@'-separated fields, with the description
+                    ' second. An empty file lands in the Catch.
+                    If (itms.Length = 3) Then
+                        lbInfo.Text = "词库内容： " + itms(1)
+                    End If
+                End Using
                 mFileName = dialog.FileName
                 ' Posted rather than called, so the path is written after the combo box finishes
                 ' its own selection change, which would otherwise overwrite Text.

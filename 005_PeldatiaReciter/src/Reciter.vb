@@ -227,6 +227,7 @@ Public Class Reciter
                 ScrollWord.RefreshDic()
             End If
         End With
+        SettingWnd.Dispose()
     End Sub
 
     '工具栏上的菜单的单击事件
