@@ -82,6 +82,8 @@ Public Class DictionaryTests
         Dim all As String = cg.CG_GenerateAll(True, cg.currentCGData)
         Assert.Contains("Que j'aie aimé", all)
         Assert.Contains("(Vous) ayez aimé", all)
+        Assert.DoesNotContain("<i>", all)
+        Assert.DoesNotContain("<br />", all)
         cg.currentCGData.WhichCg = 4
         Assert.Contains("AIMER ?.", cg.CG_GenerateSpeak(cg.currentCGData))
         Assert.Null(cg.FindCG("parler"))
@@ -108,6 +110,24 @@ Public Class DictionaryTests
         Assert.Equal("amer", cg.currentCGData.CurrentCGOriginalForm)
         cg.GetCGDATA(0, cg.FindCG("aimons"), False)
         Assert.Equal("aimer", cg.currentCGData.CurrentCGOriginalForm)
+        ' A stored choice is taken as asked, whatever the lookup before it chose.
+        cg.GetCGDATA(1, cg.FindCG("aimons"), False)
+        Assert.Equal("amer", cg.currentCGData.CurrentCGOriginalForm)
+    End Sub
+
+    <Fact>
+    Public Sub EachVerbOfASharedFormHasItsOwnTenseAndInfinitive()
+        ' A second verb whose present is the first one's passé simple, and the other way round.
+        Dim lines() As String = SampleData.Verbs(0).Split("#"c)
+        Dim swapped As String = lines(1)
+        lines(1) = lines(3) : lines(3) = swapped
+        lines(0) = lines(0).Replace("aimer@", "aimerbis@")
+        Dim file As String = IO.Path.GetTempFileName
+        DicWriter.Write(file, 100, SampleData.CgEntries({SampleData.Verbs(0), String.Join("#", lines)}))
+        Dim cg As New ConjugaisonFetchPC(file, Nothing)
+        Dim categories As List(Of String) = Nothing
+        Assert.Equal({"aimer", "aimerbis"}, cg.GetCGOrgVerb(cg.FindCG("aimas"), categories).ToArray)
+        Assert.Equal({"Indicatif Passé Simple", "Indicatif Présent"}, categories.ToArray)
     End Sub
 
     <Fact>

@@ -514,7 +514,7 @@ Implements IDisposable
         Dim iorgcgs As Integer, cgtype As Integer, iNolinetype As Integer
 
         For iorgcgs = 0 To orgcgs.Length - 1
-            Dim nopuncstring As String = IndexOprt.RemoveAccentForIdx(verborg)
+            Dim nopuncstring As String = IndexOprt.RemoveAccentForIdx(orgcgs(iorgcgs))
             Dim eachcglinetype() As String = nopuncstring.Split("#")
 
             ' Lines are scanned from 10 down, so the highest line holding the form decides the
@@ -526,7 +526,7 @@ Implements IDisposable
                     Else
                         VerbCategory.Add(CGCategoryList(GetCgListIdx(cgtype)).ToString)
                     End If
-                    pCgOrginalVerb.Add(orgcgs(iorgcgs).Substring(0, InStr(verborg, "@") - 1))
+                    pCgOrginalVerb.Add(orgcgs(iorgcgs).Substring(0, InStr(orgcgs(iorgcgs), "@") - 1))
                     Exit For
                 End If
             Next
@@ -769,7 +769,7 @@ Implements IDisposable
         CgHtmlTxt = CgHtmlTxt.Replace("@MAINCG", _cgExplainTmp).Replace("@CGTYPE", Nothing)
 
         If plainTxt Then
-            Return CgHtmlTxt.Replace("<BR>", vbCrLf).Replace(vbTab, " ").Replace("<B>", "").Replace("</B>", "").Replace("@CGTIPS", "")
+            Return CgHtmlTxt.Replace("<BR>", vbCrLf).Replace("<br />", vbCrLf).Replace(vbTab, " ").Replace("<B>", "").Replace("</B>", "").Replace("<b>", "").Replace("</b>", "").Replace("<i>", "").Replace("</i>", "").Replace("@CGTIPS", "")
         Else
             Return CgHtmlTxt.Replace("@CGTIPS", cgCaraArray(Integer.Parse(currentCGData.cgStructure(0, 8)) - 1, currentCGData.WhichCg))
         End If

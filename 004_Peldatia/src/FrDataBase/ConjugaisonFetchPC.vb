@@ -54,14 +54,14 @@ Public Class ConjugaisonFetchPC
 
     ''' <summary>
     ''' An entry may hold several conjugations joined by "!". With -1 the user picks one in a
-    ''' dialog; otherwise the index is clamped to the earlier choice. e.g. "a!b!c", earlier 2,
-    ''' passed 1 selects "b".
+    ''' dialog; otherwise the index is capped at the last alternative. e.g. "a!b!c", passed 1
+    ''' selects "b" and passed 5 selects "c".
     ''' </summary>
     Function GetCGDATA(ByVal MultiCGIdx As Integer, ByVal cgIdx As DBIndex, ByVal NeedHighLight As Boolean) As List(Of Integer)
         Dim Str() As String
         Dim strword As String
         'MultiCGIdx is input as -1 for CG_MENU and CG_Phonetique;
-        'Mathematically, MultiCGIdx=Min(m_MultiCGIdx,MultiCGIdx), and therefore upper limit of MultiCGIdx should be defined.
+        'Mathematically, MultiCGIdx=Min(Str.Length - 1,MultiCGIdx), and therefore upper limit of MultiCGIdx should be defined.
 
         strword = GetCGOrgLine(cgIdx)
         If String.IsNullOrEmpty(strword) Then Return Nothing
@@ -91,8 +91,9 @@ Public Class ConjugaisonFetchPC
                 Dim tmp As New frmMutiCG(ls)
                 tmp.ShowDialog()
                 m_MultiCGIdx = tmp.selectedIdx
+                tmp.Dispose()
             Else
-                m_MultiCGIdx = Math.Min(m_MultiCGIdx, MultiCGIdx)
+                m_MultiCGIdx = Math.Min(Str.Length - 1, MultiCGIdx)
             End If
 
             strword = Str(m_MultiCGIdx)

@@ -17,7 +17,7 @@ Public MustInherit Class DeConjugaisonFetchBase
 
     ''' <summary>
     ''' This must equal the number of entries in mCgToolTip and in CGCategoryList, which are
-    ''' parallel by position.
+    ''' parallel by position; CGCategoryList holds one more after them, the "all" entry (99).
     ''' </summary>
     Public Const CATEGORY_LEN As Integer = 17
     Default Public ReadOnly Property CgToolTip(ByVal i As Integer) As String
@@ -62,10 +62,11 @@ Public MustInherit Class DeConjugaisonFetchBase
                 m_CGCategoryList.Add(New GListCG("Imperativ Präsens", 15))
                 m_CGCategoryList.Add(New GListCG("Partizip Präsens", 16))
                 m_CGCategoryList.Add(New GListCG("Partizip Perfekt", CATEGORY_LEN))
+                m_CGCategoryList.Add(New GListCG("Alle Konjugationen", 99))
             End If
             Dim tmp As Integer = idx
             If (tmp = 99) Then '所有
-                Return CType(m_CGCategoryList(CATEGORY_LEN + 1), GListCG)
+                Return CType(m_CGCategoryList(CATEGORY_LEN), GListCG)
             ElseIf (tmp >= 0 AndAlso tmp <= CATEGORY_LEN - 1) Then
                 Return CType(m_CGCategoryList(idx), GListCG)
             End If
@@ -441,9 +442,10 @@ Partial Public Class ConjugaisonFetchPC
                 mcg = New frmMutiCG(ChoiceList)
                 mcg.ShowDialog()
                 Me.m_MultiCGIdx = mcg.selectedIdx
+                mcg.Dispose()
             Else
-                ' The result never exceeds the index stored by an earlier choice.
-                Me.m_MultiCGIdx = Math.Min(m_MultiCGIdx, MultiCGIdx)
+                ' The result never exceeds the last alternative.
+                Me.m_MultiCGIdx = Math.Min(cgDatArray.Length - 1, MultiCGIdx)
             End If
             CgDat = cgDatArray(m_MultiCGIdx)
         Else
