@@ -290,7 +290,17 @@ Public Class TextHelperTests
         Assert.EndsWith("style.css", FrResource.GetMainStyleFile)
         FrResource.SetLocalRes("fr-FR")
         Assert.Equal("朗读与翻译", FrResource.GetText("Parler.Title"))
-        FrResource.SetLocalRes("zh-CHS")
+        ' Tips are turned into traditional characters only while that language is chosen.
+        Dim res As String = FrDBConstants.ApplicationPath & "/dat/res/Strings."
+        IO.File.Copy(res & "zh-CHS.resources", res & "zh-CHT.resources", True)
+        Try
+            FrResource.SetLocalRes("zh-CHT")
+            Assert.True(FrResource.EnableBig5)
+            FrResource.SetLocalRes("zh-CHS")
+            Assert.False(FrResource.EnableBig5)
+        Finally
+            IO.File.Delete(res & "zh-CHT.resources")
+        End Try
         Dim config As New Configuration With {.system_Main_TipsIdx = 4, .System_ProverbIdx = 4,
             .System_ProverbPos = FrDBConstants.ApplicationPath & "\frqod\proverb_fc.frqod"}
         Dim tip As String = Nothing
@@ -307,5 +317,6 @@ Public Class TextHelperTests
         FrResource.GetLocalProverb(config, tip)
         Assert.Equal("un<BR>deux", tip)
         Assert.Equal(1, config.System_ProverbIdx)
+        IO.File.Open(file, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.None).Dispose()
     End Sub
 End Class

@@ -57,6 +57,8 @@ Public Class FrResource
         SystemCtrl.RegWriteData_User("Software\Francophonie\Eshelper\Miscellaneous", "Language", resName)
         FrResource.ourResManager = Nothing
         FrResource.ourAssembly = Nothing
+        ' Only a traditional Chinese file turns Big5 conversion back on.
+        FrResource.EnableBig5 = False
         FrResource.Initialize()
     End Sub
 
@@ -158,19 +160,20 @@ Public Class FrResource
                 provStr = GetFrQodLine(config.System_ProverbPos, config.System_ProverbIdx)
 
             Else
-                Dim sr As New System.IO.StreamReader(New System.IO.FileStream(config.System_ProverbPos, System.IO.FileMode.Open, System.IO.FileAccess.Read))
-                Dim ik As Integer
-                ' Skips idx lines. If the file ends early it rewinds and resets the index to 0.
-                ' The read below then moves it to 1.
-                For ik = 0 To config.System_ProverbIdx - 1
-                    sr.ReadLine()
-                    If sr.Peek < 0 Then
-                        sr.BaseStream.Seek(0, System.IO.SeekOrigin.Begin)
-                        config.System_ProverbIdx = 0
-                        Exit For
-                    End If
-                Next ik
-                provStr = sr.ReadLine
+                Using sr As New System.IO.StreamReader(New System.IO.FileStream(config.System_ProverbPos, System.IO.FileMode.Open, System.IO.FileAccess.Read))
+                    Dim ik As Integer
+                    ' Skips idx lines. If the file ends early it rewinds and resets the index to 0.
+                    ' The read below then moves it to 1.
+                    For ik = 0 To config.System_ProverbIdx - 1
+                        sr.ReadLine()
+                        If sr.Peek < 0 Then
+                            sr.BaseStream.Seek(0, System.IO.SeekOrigin.Begin)
+                            config.System_ProverbIdx = 0
+                            Exit For
+                        End If
+                    Next ik
+                    provStr = sr.ReadLine
+                End Using
                 config.System_ProverbIdx += 1
                 ' An "@" in the text file marks a line break in the HTML.
                 provStr = provStr.Replace("@", "<BR>")
