@@ -249,6 +249,9 @@ Public Class TextHelperTests
         Assert.Equal("中<div class=""PY"">(zhōng)</div> x", PySupport.GetPy("中x"))
         Dim text As String = "Grüß Gott, 你好"
         Assert.Equal(text, SystemCtrl.deCompressData(SystemCtrl.compressData(text)))
+        ' The gzip data ends with the length of the text, and nothing follows it.
+        Dim gz() As Byte = Convert.FromBase64String(SystemCtrl.compressData(text))
+        Assert.Equal(System.Text.Encoding.UTF8.GetByteCount(text), BitConverter.ToInt32(gz, gz.Length - 4))
         Assert.Equal("", SystemCtrl.deCompressData("not base64!"))
     End Sub
 

@@ -91,7 +91,7 @@ Public Class SystemCtrl
             gzs.Write(buffer, 0, buffer.Length)
             gzs.Close()
 
-            Return Convert.ToBase64String(mStream.GetBuffer)
+            Return Convert.ToBase64String(mStream.ToArray)
         Catch ex As Exception
             Return ""
         End Try
@@ -115,28 +115,30 @@ Public Class SystemCtrl
     End Function
 
     Public Shared Sub RegWriteData_User(ByVal KeyPos As String, ByVal KeyName As String, ByVal KeyValue As Object)
-        Dim key As RegistryKey
-        key = Registry.CurrentUser.CreateSubKey(KeyPos)
-        key.SetValue(KeyName, KeyValue)
+        Using key As RegistryKey = Registry.CurrentUser.CreateSubKey(KeyPos)
+            key.SetValue(KeyName, KeyValue)
+        End Using
     End Sub
     Public Shared Function RegReadData_User(ByVal keypos As String, ByVal KeyName As String, ByVal defaultValue As Object) As Object
-        Dim key As RegistryKey = Registry.CurrentUser.CreateSubKey(keypos)
-        If (key Is Nothing) Then
-            Return defaultValue
-        Else
-            Return key.GetValue(KeyName, defaultValue)
-        End If
+        Using key As RegistryKey = Registry.CurrentUser.CreateSubKey(keypos)
+            If (key Is Nothing) Then
+                Return defaultValue
+            Else
+                Return key.GetValue(KeyName, defaultValue)
+            End If
+        End Using
     End Function
     Public Shared Sub RegDeleteKey_User(ByVal keypos As String, ByVal KeyName As String)
-        Dim key As RegistryKey
-        key = Registry.CurrentUser.CreateSubKey(keypos)
-        key.DeleteValue(KeyName)
+        Using key As RegistryKey = Registry.CurrentUser.CreateSubKey(keypos)
+            ' A value that is not there is already deleted.
+            key.DeleteValue(KeyName, False)
+        End Using
     End Sub
 
     Public Shared Sub RegWriteData_Machine(ByVal KeyPos As String, ByVal KeyName As String, ByVal KeyValue As Object)
-        Dim key As RegistryKey
-        key = Registry.LocalMachine.CreateSubKey(KeyPos)
-        key.SetValue(KeyName, KeyValue)
+        Using key As RegistryKey = Registry.LocalMachine.CreateSubKey(KeyPos)
+            key.SetValue(KeyName, KeyValue)
+        End Using
     End Sub
     Public Shared Function RegReadData_Machine(ByVal keypos As String, ByVal KeyName As String, ByVal defaultValue As Object) As Object
         Dim key As RegistryKey
@@ -149,7 +151,9 @@ Public Class SystemCtrl
         If (key Is Nothing) Then
             Return defaultValue
         Else
-            Return key.GetValue(KeyName, defaultValue)
+            Using key
+                Return key.GetValue(KeyName, defaultValue)
+            End Using
         End If
     End Function
 
@@ -168,8 +172,12 @@ Public Class SystemCtrl
     Public Shared Function RegReadDataOld(ByVal KeyName As String, ByVal defaultValue As Object) As Object
         Dim key As RegistryKey
         Try
-            key = Registry.LocalMachine.CreateSubKey("Software\Francophonie\Eshelper")
-            Return key.GetValue(KeyName, defaultValue)
+            ' Opened, not created: a user without rights to the machine hive can still read it.
+            key = Registry.LocalMachine.OpenSubKey("Software\Francophonie\Eshelper")
+            If key Is Nothing Then Return defaultValue
+            Using key
+                Return key.GetValue(KeyName, defaultValue)
+            End Using
         Catch
             Return -1
         End Try
@@ -267,7 +275,7 @@ Public Class SystemCtrl
     End Function
 
     Public Shared Sub GetBig5(ByRef s As String)
-        s = StrConv(s, VbStrConv.TraditionalChinese, &H409)
+        s = StrConv(s, VbStrConv.TraditionalChinese, &H404)
     End Sub
     Public Shared Sub GetGB(ByRef s As String)
         s = StrConv(s, VbStrConv.SimplifiedChinese, &H804)
@@ -275,7 +283,8 @@ Public Class SystemCtrl
 
     Public Shared Function SendKey(ByVal altcode As String, ByVal bWait As Boolean) As Boolean
         Dim handle As IntPtr
-        handle = New IntPtr(8975651603260375040)
+        ' The window that has the focus is the one that takes the keys.
+        handle = New IntPtr(GetForegroundWindow())
         SetActiveWindow(handle)
 
         If (altcode.Length <> 3) Then
@@ -300,6 +309,7 @@ Public Class SystemCtrl
         keybd_event(result3, MapVirtualKey(result3, 0), KEYEVENTF_KEYUP, 0)
 
         keybd_event(VK_MENU, MapVirtualKey(VK_MENU, 0), KEYEVENTF_KEYUP, 0)
+        Return True
     End Function
     Public Shared Sub SendPasteKey()
 
