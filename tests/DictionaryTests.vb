@@ -267,6 +267,10 @@ Public Class TextHelperTests
         Dim rev As ClsRevData.RevStructure = New ClsRevData().AssignRevStructure(line)
         Assert.Equal({"ClsRevData", "解释", "7"}, {rev.Word, rev.Exp, CStr(rev.ID)})
         Assert.Equal(0, New ClsRevData().AssignRevStructure("a'b").ID)
+        Dim revFile As New ClsRevData
+        revFile.Initialize(IO.Path.GetTempFileName)
+        Assert.Equal(0, revFile.GetNextRevStructure().ID)
+        revFile.DisposeRevFile()
         Dim chinese As String = "学习汉语"
         SystemCtrl.GetBig5(chinese)
         Assert.Equal("學習漢語", chinese)

@@ -45,9 +45,9 @@ Public Class ClsRevData
 
     '+将读入的字符串加载为Structure
     Function AssignRevStructure(ByVal str As String) As RevStructure
-        ' Splits on either ' or #. With fewer than six fields, the function returns an empty
-        ' structure with ID 0.
-        Dim Stru() As String = str.Split("'#".ToCharArray)
+        ' Splits on either ' or #. With fewer than six fields, or no line at all (Nothing past the
+        ' end of the file), the function returns an empty structure with ID 0.
+        Dim Stru() As String = If(str, "").Split("'#".ToCharArray)
 
         If Stru.GetUpperBound(0) < 5 Then Exit Function
 
