@@ -48,6 +48,18 @@ Public Class StudyListTests
         Assert.True(IO.File.Exists(Data & "Lists.bin.old"))
         store.AddStudyListItem(Word("livre"), 1, 0)
         Assert.Equal(2, New CustomizeSQL().GetStudyItemCount(-1))
+
+        ' The default moves past a removed category; a copied item keeps its own tags.
+        Dim later As New CustomizeClassLegacy
+        later.LoadLists()
+        later.StudyCategory.Add(New StudyCategoryItem("旧分类", 7))
+        later.StudyCategory.Add(New StudyCategoryItem("新分类", 8))
+        later.RemoveCategory(7)
+        later.RemoveCategory(0)
+        Assert.Equal(8, later.Default_Study_CatId)
+        Dim item As New CustomizeListItem()
+        item.GetClone.CategoryTag.Add(8)
+        Assert.DoesNotContain(8, item.CategoryTag)
     End Sub
 
     <Fact>

@@ -791,7 +791,7 @@ Public Class CustomizeClassLegacy
             myCusListItem.CusExp = _form.myAnnoText
             Call PerformAutoSave()
         End If
-        _form = Nothing
+        _form.Dispose()
 
     End Sub
 
@@ -868,7 +868,9 @@ Public Class CustomizeClassLegacy
                 myCusListItem.dbidx = dbIdx.GetClone
                 If StudyCategoryItem.StudyCatContains(Me.StudyCategory, Category) Then
                     myCusListItem.SetCategoryID(Category, True)
-                    myCusListItem.CategoryTag.Add(Category)
+                    If myCusListItem.CategoryTag.Contains(Category) = False Then
+                        myCusListItem.CategoryTag.Add(Category)
+                    End If
                 End If
                 Return True
             Else
@@ -973,8 +975,8 @@ Public Class CustomizeClassLegacy
                     rcItem.Delete() '标记为删除
                 Else
                     ' When the default category is removed, the default moves to the first other
-                    ' category in list order.
-                    If Default_Study_CatId = CatID Then
+                    ' category in list order that is not deleted.
+                    If Default_Study_CatId = CatID AndAlso rcItem.IsItemDeleted = False Then
                         '删除的是默认生词本，则将第一个分类置为默认生词本
                         Default_Study_CatId = rcItem.Id
                     End If

@@ -40,8 +40,8 @@ Public Class CustomizeListItem
         End If
     End Sub
     ''' <summary>
-    ''' CategoryTag is assigned after SetCategoryID, so the clone ends up with this item's tag list
-    ''' and not the one SetCategoryID built.
+    ''' CategoryTag is assigned after SetCategoryID, so the clone ends up with a copy of this item's
+    ''' tags and not the list SetCategoryID built.
     ''' </summary>
     Function GetClone() As CustomizeListItem
         Dim newItem As New CustomizeListItem
@@ -57,7 +57,7 @@ Public Class CustomizeListItem
         newItem._addTime = _addTime
         newItem._rating = _rating
         newItem.hl = hl
-        newItem.CategoryTag = CategoryTag
+        newItem.CategoryTag = New List(Of Integer)(CategoryTag)
         Return newItem
     End Function
     Property Word() As String

@@ -158,7 +158,8 @@ Public Class CustomizeListItemSQL
             itmEle.SetAttribute("note", itm.Note)
             itmEle.SetAttribute("ItemType", itm.dbidx.RecordType)
             itmEle.SetAttribute("Rating", itm.Rating)
-            itmEle.SetAttribute("AddTime", itm.itemAddtime.ToFileTimeUtc())
+            ' A removed item is written with a negative time, which the import reads as removed.
+            itmEle.SetAttribute("AddTime", If(itm.Tombstone, -1, 1) * itm.itemAddtime.ToFileTimeUtc())
             itmEle.SetAttribute("FakeRecordID", itm.dbidx.RecordId)
             itmEle.SetAttribute("FakeLibID", itm.dbidx.LibID)
             itmEle.SetAttribute("categorytag", itm.CategoryTagLine)

@@ -27,7 +27,7 @@ Public Class CustomizeSQL
         ' built by InitSQLDB.
         If create_db Then
             sqlConn = New SQLiteConnection("Data Source=" + dbfile)
-            create_db = CType(SqlExecuteScalar("SELECT value FROM [app_config] WHERE key = ""dbver"" LIMIT 1"), Integer) = 4
+            create_db = CType(SqlExecuteScalar("SELECT value FROM [app_config] WHERE key = ""dbver"" LIMIT 1"), Integer) < CURRENT_DB_VER
             If create_db Then UpgradeSQLDB()
         Else
             sqlConn = New SQLiteConnection("Data Source=" + dbfile)
@@ -342,7 +342,7 @@ Public Class CustomizeSQL
             SqlReadCustomizeBaseItem(cusitem, sr)
             _studyListCategory.Add(cusitem)
         Loop
-        sqlConn.Close()
+        sr.Close() : sqlConn.Close()
     End Sub
 
     Public Function SqlGetAllCategoryList() As List(Of StudyCategoryItemSQL)
@@ -359,7 +359,7 @@ Public Class CustomizeSQL
             SqlReadCustomizeBaseItem(cusitem, sr)
             reList.Add(cusitem)
         Loop
-        sqlConn.Close()
+        sr.Close() : sqlConn.Close()
         Return reList
     End Function
 
@@ -524,7 +524,7 @@ Public Class CustomizeSQL
 
     Default Public ReadOnly Property StudyListCount(ByVal categoryid As Long) As Integer
         Get
-            Return CInt(SqlExecuteScalar("SELECT count(*) FROM [cus_studyrate] WHERE deleted = 0"))
+            Return GetStudyItemCount(categoryid)
         End Get
     End Property
 
@@ -780,7 +780,7 @@ Public Class CustomizeSQL
         Do While sr.Read()
             reList.Add(sr("word").ToString())
         Loop
-        sqlConn.Close()
+        sr.Close() : sqlConn.Close()
         Return reList
     End Function
 
@@ -860,7 +860,7 @@ Public Class CustomizeSQL
             cusitem.ItemAddtime = SyncItemBase.DateTimeFromPTime(PTimeText(sr, "time_stamp"))
             _historyList.Add(cusitem)
         Loop
-        sqlConn.Close()
+        sr.Close() : sqlConn.Close()
     End Sub
 
     Public Shared Sub GetRealDbIdx(ByRef dbidx As FrDataBase.DBIndex, ByVal dicFetch As FrDataBase.DicLibsBase, ByVal cgFetch As FrDataBase.ConjugaisonFetchPC)
