@@ -52,7 +52,17 @@ Public Class ServerTests
         Assert.Equal(True, Sync(New SyncManager(other, config), "second store")(0))
         Assert.Equal({"maison"}, other.StudyList(False).Select(Function(i) i.Word).ToArray)
         Assert.Equal("单词", other.GetCusWordExp("mot"))
-        Assert.Equal(False, Sync(New SyncManager(other, New Configuration With {.Sync_Token = "bad", .Sync_UserId = config.Sync_UserId}), "bad token")(0))
+        ' A refusal is reported once, with the server's status.
+        Dim refused As New SyncManager(other, New Configuration With {.Sync_Token = "bad", .Sync_UserId = config.Sync_UserId})
+        Dim raised As Integer
+        AddHandler refused.SyncCompleted, Sub(ok, err) raised += 1
+        Assert.Equal(New Object() {False, "Forbidden"}, Sync(refused, "bad token"))
+        UiDriver.Pump(Function() False, 1)
+        Assert.Equal(1, raised)
+        ' A reply that breaks off is asked for again: the sync time stays.
+        Dim synced As Long = other.Sync_LastSyncTime
+        Assert.False(New SyncManager(other, config).ParseSyncXML("<EudicSync serverTimestamp=""20300101T000000""><StudyLists><CustomizeListItem word=""x"" /></StudyLists></EudicSync>"))
+        Assert.Equal(synced, other.Sync_LastSyncTime)
 
         ' Removals and a changed custom word reach the server once, and from it a third store.
         other.UpdateStudyListRating(New DBIndex(DBEnums.RecordItem_TYPE.DIC_Item, "maison"), 0, Nothing, Nothing)

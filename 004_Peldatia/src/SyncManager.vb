@@ -128,12 +128,15 @@ Public Class SyncManager
                     Exit Sub
                 End If
             Catch ex As WebException
-                If ex.Status = WebExceptionStatus.UnknownError Then
+                If ex.Status = WebExceptionStatus.ProtocolError Then
                     Dim errcode As HttpStatusCode = CType(ex.Response, HttpWebResponse).StatusCode
                     Dim errstring As String = errcode.ToString
                     RaiseEvent SyncCompleted(False, errstring)
+                    Exit Sub
                 End If
             Catch ex As Exception
+                RaiseEvent SyncCompleted(False, ex.ToString)
+                Exit Sub
             End Try
         End If
         RaiseEvent SyncCompleted(False, Nothing)
@@ -161,7 +164,8 @@ Public Class SyncManager
             doc.XmlResolver = Nothing
             doc.LoadXml(s)
             Dim nodes As XmlNodeList = doc.SelectNodes("/EudicSync/StudyCategory/CategoryItem")
-            _customize.Sync_LastSyncTime = SyncItemBase.DateTimeFromPTime(doc.SelectSingleNode("/EudicSync").Attributes("serverTimestamp").Value.ToString).ToFileTimeUtc()
+            ' The sync time moves on only once every item is saved, so a failed reply is asked for again.
+            Dim serverTime As Long = SyncItemBase.DateTimeFromPTime(doc.SelectSingleNode("/EudicSync").Attributes("serverTimestamp").Value.ToString).ToFileTimeUtc()
             _customize.SqlBeginTransaction()
             For Each singlenode As XmlNode In nodes
                 Dim item As StudyCategoryItemSQL = ReadCategoryItem(doc, singlenode)
@@ -191,6 +195,7 @@ Public Class SyncManager
                 _customize.SqlSaveCustomWordItem(itemx, False)
             Next
             _customize.SqlEndTransaction()
+            _customize.Sync_LastSyncTime = serverTime
             Return True
         Catch ex As Exception
             _customize.SqlEndTransaction()
