@@ -84,7 +84,8 @@ Public Class ServerTests
         IO.Directory.CreateDirectory(updates)
         IO.File.WriteAllBytes(IO.Path.Combine(updates, "app-9.9.9.exe"), Enumerable.Range(0, 5000).Select(Function(i) CByte(i Mod 251)).ToArray)
         IO.File.WriteAllText(IO.Path.Combine(updates, "dic-2.0.dat"), "dic")
-        Dim upd As New WebUpdate
+        IO.File.WriteAllText(IO.Path.Combine(updates, "app-10.0.exe"), "app")
+        Dim upd As New WebUpdate With {.CurrentAppVer = "9.0"}
         Dim found As Object = Nothing, failed As String = Nothing, done As Object = Nothing
         AddHandler upd.OnGetInfoFinished, Sub(exists) found = exists
         AddHandler upd.OnFailed, Sub(msg) failed = msg
@@ -95,6 +96,7 @@ Public Class ServerTests
         Assert.EndsWith("/update/app-9.9.9.exe", upd.RemoteFileAddress)
         Assert.Contains(FrResource.GetText("frmUpt.UpdateInfo") & "stand-in", upd.UpdateDetail)
         Assert.Contains("9.9.9", upd.UpdateDetail)
+        Assert.Contains("10.0", upd.UpdateDetail)
         upd.StartDownload()
         Await(Function() done)
         Assert.Equal(IO.File.ReadAllBytes(IO.Path.Combine(updates, "app-9.9.9.exe")), IO.File.ReadAllBytes(WebUpdate.LocalExeUpdateFile))

@@ -60,7 +60,7 @@ Public Class WebUpdate
                 Dim ServerAddress As String = xNode.Attributes.GetNamedItem("ServerAddress").Value
                 Dim UpdateFileAddress As String = xNode.Attributes.GetNamedItem("UpdateFileAddress").Value
                 Dim PingValue As PingReply = MyPing.Send(ServerAddress)
-                If PingValue.RoundtripTime < minPingvalue Then
+                If PingValue.Status = IPStatus.Success AndAlso PingValue.RoundtripTime < minPingvalue Then
                     RemoteFileAddress = UpdateFileAddress
                     minPingvalue = CInt(PingValue.RoundtripTime)
                     UpdateDetail = FrResource.GetText("frmUpt.UpdateInfo") & ServerName & vbCrLf
@@ -73,7 +73,7 @@ Public Class WebUpdate
                 Dim ItemInfo As String = xNode.Attributes.GetNamedItem("Info").Value
                 Dim ItemDate As String = xNode.Attributes.GetNamedItem("Date").Value
 
-                If ItemVer > CurrentAppVer Then
+                If IsNewer(ItemVer, CurrentAppVer) Then
                     UpdateDetail &= String.Format(FrResource.GetText("frmUpt.UpdateInfo1"), ItemVer, ItemDate, ItemInfo)
                 End If
                 AppVer = ItemVer
@@ -84,14 +84,14 @@ Public Class WebUpdate
                 Dim ItemVer As String = xNode.Attributes.GetNamedItem("Ver").Value
                 Dim ItemInfo As String = xNode.Attributes.GetNamedItem("Info").Value
                 Dim ItemDate As String = xNode.Attributes.GetNamedItem("Date").Value
-                If ItemVer > CurrentDicVer Then
+                If IsNewer(ItemVer, CurrentDicVer) Then
                     UpdateDetail &= String.Format(FrResource.GetText("frmUpt.UpdateInfo2"), ItemVer, ItemDate, ItemInfo)
                 End If
                 DicVer = ItemVer
             Next
             myResponse.Close()
             SystemCtrl.RegWriteData_User("Software\Francophonie\Eshelper\Update", "LastMonth", Now.Month)
-            If CurrentAppVer >= AppVer AndAlso CurrentDicVer >= DicVer Then
+            If Not IsNewer(AppVer, CurrentAppVer) AndAlso Not IsNewer(DicVer, CurrentDicVer) Then
                 RaiseEvent OnGetInfoFinished(False)
             Else
                 RaiseEvent OnGetInfoFinished(True)
@@ -105,13 +105,21 @@ Public Class WebUpdate
             RaiseEvent OnFailed(ex.ToString)
         End Try
     End Sub
+    ''' <summary>
+    ''' Versions compare part by part, so 10.0 is newer than 9.0; a version not known is older
+    ''' than any.
+    ''' </summary>
+    Private Shared Function IsNewer(ByVal ver As String, ByVal than As String) As Boolean
+        Return ver <> Nothing AndAlso (than = Nothing OrElse New Version(ver) > New Version(than))
+    End Function
     Sub StartDownload()
-        thd = New Thread(AddressOf Download)
-        thd.Start()
+        ' The timer is there before the download thread can stop it.
         myTimer = New System.Windows.Forms.Timer()
         myTimer.Interval = 1000
         myTimer.Enabled = True
         AddHandler myTimer.Tick, AddressOf Me.Download_Counter
+        thd = New Thread(AddressOf Download)
+        thd.Start()
     End Sub
     Private Sub Download()
         Try
