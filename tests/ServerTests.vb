@@ -128,6 +128,11 @@ Public Class ServerTests
             dlg.Show()
             Dim list As ListView = UiDriver.Field(Of ListView)(dlg, "_listView")
             Assert.True(UiDriver.Pump(Function() list.Items.Count = 2))
+            ' A picture that could not be had is left out.
+            Dim failed As Object = Activator.CreateInstance(GetType(Net.DownloadDataCompletedEventArgs), Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance,
+                                                            Nothing, New Object() {Nothing, New Net.WebException("refused"), False, "maison-3"}, Nothing)
+            UiDriver.Invoke(dlg, "DownloadImageDataComplete", Nothing, failed)
+            Assert.Equal(2, list.Items.Count)
             list.Items(0).Selected = True
             Assert.Equal(DialogResult.OK, dlg.DialogResult)
             Assert.StartsWith("maison-", dlg.selectedImageId)

@@ -64,13 +64,18 @@ Public Class ThumbnailSelector
     ''' Items appear in the order the downloads finish, not in the order the service listed them.
     ''' </summary>
     Private Sub DownloadImageDataComplete(ByVal sender As Object, ByVal e As System.Net.DownloadDataCompletedEventArgs)
-        Dim Item_Id As String = e.UserState.ToString()
-        Dim streamImg As System.IO.Stream = New System.IO.MemoryStream(e.Result)
-        Dim img As System.Drawing.Image = Bitmap.FromStream(streamImg)
-        thumbnailList.Images.Add(Peldatia.Quavefen.Utility.ScaleThumbnail(img))
-        ' The item key is the image id, which ChangeThumbnail reads back through Items(idx).Name.
-        ' The image index ties the item to the thumbnail just added.
-        listView.Items.Add(Item_Id, Nothing, thumbnailList.Images.Count - 1)
+        ' A picture that failed to download or is no image is left out; the others still show.
+        Try
+            Dim Item_Id As String = e.UserState.ToString()
+            Dim streamImg As System.IO.Stream = New System.IO.MemoryStream(e.Result)
+            Dim img As System.Drawing.Image = Bitmap.FromStream(streamImg)
+            thumbnailList.Images.Add(Peldatia.Quavefen.Utility.ScaleThumbnail(img))
+            ' The item key is the image id, which ChangeThumbnail reads back through Items(idx).Name.
+            ' The image index ties the item to the thumbnail just added.
+            listView.Items.Add(Item_Id, Nothing, thumbnailList.Images.Count - 1)
+        Catch ex As Exception
+
+        End Try
     End Sub
 
     ''' <summary>
@@ -124,7 +129,7 @@ Public Class ThumbnailSelector
                 selectedImageId = listView.Items(idx).Name
             End If
             Try
-                Dim uriStr As String = "http://api.evviria.com/api/v2/dicts/image/reportinpropriety?id=@id&word=@word&lang=es".Replace("@word", currentword).Replace("@id", selectedImageId)
+                Dim uriStr As String = "http://api.evviria.com/api/v2/dicts/image/reportinpropriety?id=@id&word=@word&lang=es".Replace("@word", Uri.EscapeDataString(currentword)).Replace("@id", selectedImageId)
                 webc.DownloadDataAsync(New Uri(uriStr))
             Catch ex As Exception
 
