@@ -49,7 +49,7 @@ Public Class Translation
                 srclang = "auto"
                 destlang = "en"
             Case TranslateLanguages.EngToN
-                srclang = "auto"
+                srclang = "en"
                 destlang = Translation.NativeLang
             Case TranslateLanguages.Auto
                 srclang = "auto"
@@ -135,7 +135,7 @@ Public Class Translation
     ''' Fetches a config from the bridge when none is cached or its version differs from
     ''' localTranslationVersion. It then calls the endpoint the config describes, has the bridge
     ''' parse the raw reply, and returns the parsed text. transConfig is one field shared by
-    ''' every call.
+    ''' every call, so one call at a time fills and uses it.
     ''' </summary>
     Private Function DoTranslateAsync(ByVal line As String, ByVal srcLang As String, ByVal destLang As String) As String
 
@@ -144,55 +144,57 @@ Public Class Translation
         web.Proxy = Nothing
         Dim result As String
         Dim UpdateRequired As Boolean
-        If transConfig IsNot Nothing AndAlso transConfig.version = Me.localTranslationVersion Then
-            UpdateRequired = False
-        Else
-            UpdateRequired = True
-        End If
-        If UpdateRequired Then
-            ' The text is URL-encoded before substitution, so it carries no raw "@" that the
-            ' later @appid or @applang replacements could match. The language codes are
-            ' inserted unencoded.
-            Dim postString As String = "src_lang=@srclang&dest_lang=@destlang&trans_text=@text&appid=@appid&applang=@applang"
-            postString = postString.Replace("@srclang", srcLang) _
-                    .Replace("@destlang", destLang) _
-                    .Replace("@text", UrlEncode(line)) _
-                    .Replace("@appid", "YOUR_APP_ID") _
-                    .Replace("@applang", NativeLang)
-            web.Encoding = System.Text.Encoding.UTF8
-            result = web.UploadString(URL_TranslationBridgeRequst, postString)
-            ' This config's version is compared with localTranslationVersion on the next call.
-            transConfig = LitJson.JsonMapper.ToObject(Of Global.Quavefen.LibWeb.Models.Api.TranslationConfig)(result)
-        Else
-            ' Only url and postBody are replaced. Headers, httpMethod and encoding stay as the
-            ' bridge last sent them.
-            transConfig.url = "http://translate.google.com/translate_a/t"
-            transConfig.postBody = "client=t&text=@text&hl=en&psl=@applang&sl=@srclang&tl=@destlang&multires=1&prev=btn&ssel=0&tsel=0&sc=1" _
-            .Replace("@text", UrlEncode(line)) _
-            .Replace("@applang", NativeLang) _
-                    .Replace("@srclang", srcLang) _
-                    .Replace("@destlang", destLang)
-        End If
-
-
-        Dim web2 As New GZipWebClient
-        web2.Proxy = Nothing
-        ' An encoding name that GetEncoding does not know throws here, and the error ends up
-        ' in Translate's Catch.
-        web2.Encoding = System.Text.Encoding.GetEncoding(transConfig.encoding)
-        ' headKey and headValue are paired by index, so headValue needs at least as many
-        ' entries as headKey.
-        For i As Integer = 0 To transConfig.headKey.Count - 1
-            web2.Headers(transConfig.headKey(i)) = transConfig.headValue(i)
-        Next
         Dim srcResult As String
-        ' The comparison is exact and case-sensitive. Any other method is sent as a GET, and
-        ' postBody is ignored.
-        If transConfig.httpMethod = "POST" Then
-            srcResult = web2.UploadString(transConfig.url, transConfig.postBody)
-        Else
-            srcResult = web2.DownloadString(transConfig.url)
-        End If
+        SyncLock Me
+            If transConfig IsNot Nothing AndAlso transConfig.version = Me.localTranslationVersion Then
+                UpdateRequired = False
+            Else
+                UpdateRequired = True
+            End If
+            If UpdateRequired Then
+                ' The text is URL-encoded before substitution, so it carries no raw "@" that the
+                ' later @appid or @applang replacements could match. The language codes are
+                ' inserted unencoded.
+                Dim postString As String = "src_lang=@srclang&dest_lang=@destlang&trans_text=@text&appid=@appid&applang=@applang"
+                postString = postString.Replace("@srclang", srcLang) _
+                        .Replace("@destlang", destLang) _
+                        .Replace("@text", UrlEncode(line)) _
+                        .Replace("@appid", "YOUR_APP_ID") _
+                        .Replace("@applang", NativeLang)
+                web.Encoding = System.Text.Encoding.UTF8
+                result = web.UploadString(URL_TranslationBridgeRequst, postString)
+                ' This config's version is compared with localTranslationVersion on the next call.
+                transConfig = LitJson.JsonMapper.ToObject(Of Global.Quavefen.LibWeb.Models.Api.TranslationConfig)(result)
+            Else
+                ' Only url and postBody are replaced. Headers, httpMethod and encoding stay as the
+                ' bridge last sent them.
+                transConfig.url = "http://translate.google.com/translate_a/t"
+                transConfig.postBody = "client=t&text=@text&hl=en&psl=@applang&sl=@srclang&tl=@destlang&multires=1&prev=btn&ssel=0&tsel=0&sc=1" _
+                .Replace("@text", UrlEncode(line)) _
+                .Replace("@applang", NativeLang) _
+                        .Replace("@srclang", srcLang) _
+                        .Replace("@destlang", destLang)
+            End If
+
+
+            Dim web2 As New GZipWebClient
+            web2.Proxy = Nothing
+            ' An encoding name that GetEncoding does not know throws here, and the error ends up
+            ' in Translate's Catch.
+            web2.Encoding = System.Text.Encoding.GetEncoding(transConfig.encoding)
+            ' headKey and headValue are paired by index, so headValue needs at least as many
+            ' entries as headKey.
+            For i As Integer = 0 To transConfig.headKey.Count - 1
+                web2.Headers(transConfig.headKey(i)) = transConfig.headValue(i)
+            Next
+            ' The comparison is exact and case-sensitive. Any other method is sent as a GET, and
+            ' postBody is ignored.
+            If transConfig.httpMethod = "POST" Then
+                srcResult = web2.UploadString(transConfig.url, transConfig.postBody)
+            Else
+                srcResult = web2.DownloadString(transConfig.url)
+            End If
+        End SyncLock
         web.Encoding = System.Text.Encoding.UTF8
         ' The raw reply is sent back to the bridge, which returns JSON holding transResult.
         result = web.UploadString(URL_TranslationBridgeResponse, "result=" & UrlEncode(srcResult))
@@ -216,8 +218,8 @@ Public Class Translation
                     r.Read()
                     Return (HtmlDecode(r.Value.ToString))
                 ElseIf key = "responseStatus" Then
-                    Dim re As Boolean = r.Read()
-                    If re.ToString <> "200" Then
+                    r.Read()
+                    If r.Value.ToString <> "200" Then
                         Return FrResource.GetText("Parler.TransError2")
                     End If
                 End If
