@@ -41,7 +41,8 @@ Public Class Cache(Of T, Tidx)
         If wordList.TryGetValue(idx, _item) Then
             hits += 1
             total += 1
-            If total = 1000 Then
+            ' A miss may be the 1000th lookup, so the window closes at the first hit from there.
+            If total >= 1000 Then
                 ' VB's / yields a Double, so 850 hits in 1000 lookups prints 0.85.
                 Dim chance As Double = hits / total
                 Debug.WriteLine(chance.ToString())

@@ -127,7 +127,7 @@ Namespace FrDataBase
             Dim ChunkStartPos As Long = DicHeader.DATA_CHUNK_OFFSET(idx)
             Dim ChunkLength As Integer
 
-            If idx = &H2BD Then
+            If idx = DicHeader.DATA_CHUNK_COUNT - 1 Then
                 ChunkLength = DicHeader.DATA_LASTCHUNK_LENGTH
             Else
 
