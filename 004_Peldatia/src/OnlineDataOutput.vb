@@ -189,7 +189,7 @@ Public Class OnlineDataOutput
         If sent_orig IsNot Nothing Then
             Dim sent_temp As String = "<li>@line<br /><span class=""exp"">@trans</span></li>"
             For i As Integer = 0 To sent_orig.Count - 1
-                sent &= sent_temp.Replace("@line", WebUtility.HtmlEncode(sent_orig(i).InnerText)).Replace("@trans", WebUtility.HtmlEncode(sent_trans(i).InnerText))
+                sent &= sent_temp.Replace("@line", WebUtility.HtmlEncode(sent_orig(i).InnerText)).Replace("@trans", WebUtility.HtmlEncode(sent_trans(i)?.InnerText))
             Next
         End If
 
@@ -214,6 +214,8 @@ Public Class OnlineDataOutput
         Dim startIndex As Integer = s.IndexOf(tag)
         While startIndex > -1
             Dim nextIndex As Integer = s.IndexOf(endtag, startIndex)
+            ' An unclosed tag is left as it is.
+            If nextIndex < 0 Then Exit While
             s = s.Remove(startIndex, nextIndex - startIndex + endtag.Length)
             If replaceStr <> Nothing Then
                 s = s.Insert(startIndex, replaceStr)
