@@ -15,17 +15,19 @@ Public Class PySupport
     ''' </summary>
     Private Shared Sub Init()
 
-        hzTOpy = New StringDictionary()
+        ' The table is shared only once it is whole, so a failed load is tried again next time.
+        Dim table As New StringDictionary()
 
         Dim sr As System.IO.StreamReader = New System.IO.StreamReader(New System.IO.FileStream(FrDataBase.FrDBConstants.ApplicationPath & "\PySupport\PyMix.txt", System.IO.FileMode.Open, System.IO.FileAccess.Read), System.Text.Encoding.UTF8)
         Dim strData As String = sr.ReadToEnd()
+        sr.Close()
 
         Dim i As Integer
         Dim alldata() As String = strData.Split(",")
         For i = 0 To alldata.Length - 1
-            hzTOpy.Add(alldata(i).Substring(0, 1), alldata(i).Substring(1))
+            table.Add(alldata(i).Substring(0, 1), alldata(i).Substring(1))
         Next
-        sr.Close()
+        hzTOpy = table
     End Sub
 
     Public Shared Function GetPy(ByVal hz As String) As String

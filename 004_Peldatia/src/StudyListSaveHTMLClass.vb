@@ -42,14 +42,16 @@ Public Class StudyListSaveHTMLClass
             HtmlBODY = HtmlBODY.Replace("@recnum", count.ToString())
             HtmlBODY = HtmlBODY.Replace("<tabletemple>", TableBody.ToString())
             Wr.WriteLine(HtmlBODY)
+            WriteFile = True
         Catch ex As Exception
             Dim frmError As frmErrorReporter = New frmErrorReporter(ex.ToString())
             frmError.ShowDialog()
         Finally
-            ' The file is closed before the prompt, so the shell can open it.
+            ' The file is closed before the prompt, so the shell can open it. Only a page that was
+            ' written is offered.
             Wr.Close()
             System.IO.Directory.SetCurrentDirectory(Application.StartupPath)
-            If (MsgBox("导出成功,是否要打开导出的文件？", MsgBoxStyle.Information Or MsgBoxStyle.YesNo, "西班牙语助手  ") = MsgBoxResult.Yes) Then SystemCtrl.ShellStart(name)
+            If WriteFile AndAlso (MsgBox("导出成功,是否要打开导出的文件？", MsgBoxStyle.Information Or MsgBoxStyle.YesNo, "西班牙语助手  ") = MsgBoxResult.Yes) Then SystemCtrl.ShellStart(name)
         End Try
     End Function
 

@@ -17,13 +17,14 @@ Public Class TransBtn
             cacheImg = New Bitmap(Me.Width, Me.Height)
         End If
 
-        Dim g As Graphics = Graphics.FromImage(cacheImg)
-        ' Clearing first removes the image drawn at the previous offset.
-        g.Clear(BackColor)
+        Using g As Graphics = Graphics.FromImage(cacheImg)
+            ' Clearing first removes the image drawn at the previous offset.
+            g.Clear(BackColor)
 
-        ' At offset 1, a 16x16 image covers pixels 1 to 16 and still fits the 17x17 control.
-        Dim destRegion As Rectangle = New Rectangle(MyStatus, MyStatus, myImage.Width, myImage.Height)
-        g.DrawImage(myImage, destRegion, 0, 0, myImage.Width, myImage.Height, GraphicsUnit.Pixel, attr)
+            ' At offset 1, a 16x16 image covers pixels 1 to 16 and still fits the 17x17 control.
+            Dim destRegion As Rectangle = New Rectangle(MyStatus, MyStatus, myImage.Width, myImage.Height)
+            g.DrawImage(myImage, destRegion, 0, 0, myImage.Width, myImage.Height, GraphicsUnit.Pixel, attr)
+        End Using
 
 
         e.Graphics.DrawImage(cacheImg, 0, 0)

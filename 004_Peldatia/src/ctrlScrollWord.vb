@@ -119,6 +119,7 @@ Public Class ctrlScrollWord
       _config.Rev_CuttentDicEncrypted = (t(0) = "1")
       Return True
     Catch ex As Exception
+      If sr IsNot Nothing Then sr.Close()
       Dim f As New frmErrorReporter("读取文件错误。" & ex.ToString)
       f.ShowDialog()
     End Try
