@@ -158,7 +158,7 @@ Public Class StudyListTests
         Assert.True(store.PerformBackup(file))
         IO.File.Delete(Data & "study.db")
         Dim restored As New CustomizeSQL
-        Using ui As New UiDriver
+        Using ui As New UiDriver, reader As New IO.FileStream(file, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
             Assert.True(restored.PerformRestore(file))
         End Using
         Assert.Equal({"aimer"}, Words(restored.StudyList(False)))
@@ -188,7 +188,9 @@ Public Class StudyListTests
             Assert.True(store.ImportStudyListXML(file))
             store.PerformBackup(file)
             IO.File.Delete(Data & "study.db")
-            Assert.True(New CustomizeSQL().ImportStudyListXML(file))
+            Using reader As New IO.FileStream(file, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
+                Assert.True(New CustomizeSQL().ImportStudyListXML(file))
+            End Using
             Assert.Equal({"2", "1", "3"}.Select(Function(n) FrResource.GetText("Customize.Msg.1").Replace("%1", n)), ui.Messages)
         End Using
         Assert.Equal({"aimer", "livre", "monde"}, Words(New CustomizeSQL().GetSortedList(CustomizeSQL.CustomizeListType.StudyList, 1)))

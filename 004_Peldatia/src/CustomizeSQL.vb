@@ -965,7 +965,7 @@ Public Class CustomizeSQL
     ''' <param name="mLoc">文件路径</param>
     ''' <returns>执行状况</returns>
     Public Function PerformRestore(ByVal mLoc As String) As Boolean
-        Dim fs As New IO.FileStream(mLoc, IO.FileMode.Open)
+        Dim fs As New IO.FileStream(mLoc, IO.FileMode.Open, IO.FileAccess.Read)
         If fs Is Nothing Then Exit Function
 
         Dim myXMLDoc As New Xml.XmlDocument
@@ -1216,9 +1216,9 @@ Public Class CustomizeSQL
         fileDialog.RestoreDirectory = True
         fileDialog.Filter = "生词本导出文件|*.xml| TXT 单词列表|*.txt"
         If fileDialog.ShowDialog() = DialogResult.OK Then
-            ' Only names ending in lowercase "txt" go to the text import. Every other file is
+            ' Names ending in "txt", in any case, go to the text import. Every other file is
             ' parsed as XML.
-            If fileDialog.FileName.EndsWith("txt") Then
+            If fileDialog.FileName.EndsWith("txt", StringComparison.OrdinalIgnoreCase) Then
                 ImportStudyListTxt(fileDialog.FileName)
             Else
                 ImportStudyListXML(fileDialog.FileName)
@@ -1258,7 +1258,7 @@ Public Class CustomizeSQL
     End Function
 
     Function ImportStudyListXML(ByVal fileName As String) As Boolean
-        Dim strReader As New IO.StreamReader(New IO.FileStream(fileName, IO.FileMode.Open))
+        Dim strReader As New IO.StreamReader(New IO.FileStream(fileName, IO.FileMode.Open, IO.FileAccess.Read))
         Dim CodeData As String = strReader.ReadToEnd
         strReader.Close()
 
@@ -1268,7 +1268,7 @@ Public Class CustomizeSQL
             Return Me.ImportStudyListXML_Old(CodeData)
         End If
 
-        Dim fs As New IO.FileStream(fileName, IO.FileMode.Open)
+        Dim fs As New IO.FileStream(fileName, IO.FileMode.Open, IO.FileAccess.Read)
         If fs Is Nothing Then Return False
 
         Dim myXMLDoc As New Xml.XmlDocument
