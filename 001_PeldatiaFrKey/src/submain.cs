@@ -4,14 +4,13 @@ using Microsoft.VisualBasic;
 
 namespace Peldatia.FrKey
 {
-    [StandardModule]
-    internal sealed class submain
+    internal static class submain
     {
         [STAThread]
         public static void Main()
         {
             FrResource.Initialize();
-            if (SystemCtrl.CheckRunOnce((string)null, FrResource.GetText("Frkey.Title") + "德语助手  ") == -1)
+            if (SystemCtrl.CheckRunOnce(null, FrResource.GetText("Frkey.Title") + "德语助手  ") == -1)
             {
                 // A missing value reads as "51", so a first run gives 50. The result is clamped at
                 // 0, and the subtraction throws on overflow.
@@ -26,12 +25,11 @@ namespace Peldatia.FrKey
                 // At zero the registration dialog has still been shown before exiting.
                 if (num < 1)
                     return;
-                PlatformID platform = Environment.OSVersion.Platform;
                 // Win32Windows is the Windows 9x family.
-                if (platform == PlatformID.Win32Windows)
-                    Interaction.MsgBox((object)"本程序仅支持Windows 2000以上系统", MsgBoxStyle.Exclamation, (object)"德语助手  ");
+                if (Environment.OSVersion.Platform == PlatformID.Win32Windows)
+                    Interaction.MsgBox("本程序仅支持Windows 2000以上系统", MsgBoxStyle.Exclamation, "德语助手  ");
                 else
-                    System.Windows.Forms.Application.Run((System.Windows.Forms.Form)new FrmFrkey());
+                    System.Windows.Forms.Application.Run(new FrmFrkey());
             }
         }
     }
