@@ -15,7 +15,7 @@ namespace Peldatia
         public static List<NormalizeItem> RemoveWordEnd(string OrgWord)
         {
 
-            List<NormalizeItem> l1 = new List<NormalizeItem>();
+            List<NormalizeItem> suggestions = new List<NormalizeItem>();
 
             // The two trailing spaces mark the word end, so each Replace matches only an ending,
             // not the same letters inside the word. TrimEnd removes them again.
@@ -33,7 +33,7 @@ namespace Peldatia
             OrgWord = OrgWord.Replace("ouses  ", "oux  ");
 
 
-            if (OrgWord != BakWord) l1.Add(new NormalizeItem(OrgWord.TrimEnd(), "阴性变化"));
+            if (OrgWord != BakWord) suggestions.Add(new NormalizeItem(OrgWord.TrimEnd(), "阴性变化"));
 
             OrgWord = BakWord;
 
@@ -56,7 +56,7 @@ namespace Peldatia
             if (OrgWord != BakWord)
             {
                 nitem = new NormalizeItem(OrgWord.TrimEnd(), "复数变化");
-                l1.Add(nitem);
+                suggestions.Add(nitem);
             }
 
             OrgWord = BakWord;
@@ -68,7 +68,7 @@ namespace Peldatia
             if (OrgWord != BakWord)
             {
                 nitem = new NormalizeItem(OrgWord.TrimEnd(), "复数变化");
-                l1.Add(nitem);
+                suggestions.Add(nitem);
             }
 
             OrgWord = BakWord;
@@ -107,7 +107,7 @@ namespace Peldatia
                 nitem = new NormalizeItem(OrgWord.TrimEnd(), "智能建议");
                 // Contains compares by Word only, so a word already suggested under another label
                 // is not repeated.
-                if (!l1.Contains(nitem)) l1.Add(nitem);
+                if (!suggestions.Contains(nitem)) suggestions.Add(nitem);
             }
 
             // This snapshot of the chained result means the next suggestion is added only when
@@ -120,7 +120,7 @@ namespace Peldatia
             if (OrgWord != BakWord1)
             {
                 nitem = new NormalizeItem(OrgWord.TrimEnd(), "阴性变化");
-                if (!l1.Contains(nitem)) l1.Add(nitem);
+                if (!suggestions.Contains(nitem)) suggestions.Add(nitem);
             }
 
             // This pass starts again from the original word: "grandes" gives "grand" and "amies"
@@ -134,12 +134,12 @@ namespace Peldatia
             if (OrgWord != BakWord)
             {
                 nitem = new NormalizeItem(OrgWord.TrimEnd(), "阴性变化");
-                if (!l1.Contains(nitem)) l1.Add(nitem);
+                if (!suggestions.Contains(nitem)) suggestions.Add(nitem);
             }
 
 
 
-            return l1;
+            return suggestions;
         }
 
 
