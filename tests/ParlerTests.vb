@@ -193,7 +193,7 @@ Public Class ParlerTests
             f.tbTrans.Focus()
             UiDriver.Invoke(f, "FormSpeechMain_KeyDown", f, New KeyEventArgs(Keys.Control Or Keys.V))
             Assert.Equal("le", f.tbContent.Text)
-            UiDriver.Invoke(f, "tbTrans_KeyUp", f.tbContent, New KeyEventArgs(Keys.Control Or Keys.A))
+            UiDriver.Invoke(f, "TextBox_KeyUp", f.tbContent, New KeyEventArgs(Keys.Control Or Keys.A))
             Assert.Equal(2, f.tbContent.SelectionLength)
             Clipboard.SetDataObject(New DataObject("custom/format", New Object))
             ContextItem(f, "btnPaste").PerformClick()

@@ -55,8 +55,7 @@ Public Class FormSpeechMain    '系统主表单
             ' These form-level shortcuts work because KeyPreview is True, which lets the form see
             ' keys before the text boxes do.
             Case Keys.Control + Keys.Enter
-                Dim content = tbContent.Text
-                StartTranslation(content)
+                StartTranslation(tbContent.Text)
 
             Case Keys.Control + Keys.P
                 btnSpeak.PerformClick()
@@ -356,17 +355,15 @@ Public Class FormSpeechMain    '系统主表单
                 End If
 
             Case "btnPaste"
-                Dim myiData As IDataObject
-                myiData = Clipboard.GetDataObject()
-                If myiData.GetDataPresent(DataFormats.UnicodeText) Then
-                    tbContent.SelectedText = CStr(myiData.GetData(DataFormats.UnicodeText))
+                Dim data As IDataObject = Clipboard.GetDataObject()
+                If data.GetDataPresent(DataFormats.UnicodeText) Then
+                    tbContent.SelectedText = CStr(data.GetData(DataFormats.UnicodeText))
                 Else
                     MsgBox(FrResource.GetText("Parler.PasteFail"), MsgBoxStyle.Exclamation, Me.Text)
                 End If
 
             Case "btnTrans"
-                Dim t As String = tbContent.Text
-                StartTranslation(t)
+                StartTranslation(tbContent.Text)
 
             Case "btnTransSel"
                 Dim t As String = tbContent.SelectedText
@@ -386,7 +383,6 @@ Public Class FormSpeechMain    '系统主表单
         End Select
 
         SystemCtrl.RegWriteData_User("SOFTWARE\Microsoft\Speech\Voices\Tokens\FRTTS", "Frequency", "11")
-        Dim freq As String = CStr(SystemCtrl.RegReadData_Machine("SOFTWARE\Microsoft\Speech\Voices\Tokens\FRTTS", "Frequency", "ab"))
     End Sub
 
     Private Sub StartTranslation(ByVal t As String)
@@ -420,9 +416,8 @@ Public Class FormSpeechMain    '系统主表单
         tbTrans.Text = d.Explain
         ' Setting Text puts the caret at 0, so selecting TextLength characters highlights the
         ' whole explanation.
-        Dim l As Integer = tbTrans.TextLength
         tbTrans.Focus()
-        tbTrans.SelectionLength = l
+        tbTrans.SelectionLength = tbTrans.TextLength
         Me.Cursor = Cursors.Default
         StatusBar1.Text = FrResource.GetText("Parler.Status") + "（该解释未经过人工核对，仅供参考）"
     End Sub
@@ -500,7 +495,7 @@ Public Class FormSpeechMain    '系统主表单
         If myTTS.TTS.Status.RunningState = SpeechRunState.SRSEDone Then currentTextbox = tbTrans
     End Sub
 
-    Private Sub tbTrans_KeyUp(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles tbTrans.KeyUp, tbContent.KeyUp
+    Private Sub TextBox_KeyUp(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles tbTrans.KeyUp, tbContent.KeyUp
         ' Ctrl+A selection is handled here for both multiline boxes.
         If e.Modifiers = Keys.Control AndAlso e.KeyCode = Keys.A Then CType(sender, TextBox).SelectAll()
     End Sub

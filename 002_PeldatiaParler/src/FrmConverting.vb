@@ -1,8 +1,6 @@
 Partial Public Class FrmConverting
     Inherits System.Windows.Forms.Form
 
-    Private mother As FormSpeechMain
-
     Public Sub New(ByVal tts As SpeechClass, ByVal loc As String, ByVal s As String)
         MyBase.New()
 
