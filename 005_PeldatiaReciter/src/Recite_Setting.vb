@@ -41,13 +41,13 @@ Public Class Recite_Setting
                 mFileName = dialog.FileName
                 ' Posted rather than called, so the path is written after the combo box finishes
                 ' its own selection change, which would otherwise overwrite Text.
-                BeginInvoke(New EventHandler(AddressOf UIInvoke))
+                BeginInvoke(New EventHandler(AddressOf ShowFileName))
             Catch
                 MsgBox("读取文件错误", MsgBoxStyle.Exclamation)
             End Try
         Else
             mFileName = ""
-            BeginInvoke(New EventHandler(AddressOf UIInvoke))
+            BeginInvoke(New EventHandler(AddressOf ShowFileName))
         End If
         dialog.Dispose()
     End Sub
@@ -69,7 +69,7 @@ Public Class Recite_Setting
         End If
     End Sub
 
-    Private Sub UIInvoke(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub ShowFileName(ByVal sender As Object, ByVal e As EventArgs)
         cbFile.Text = mFileName
     End Sub
 

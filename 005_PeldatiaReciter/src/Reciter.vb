@@ -74,32 +74,32 @@ Public Class Reciter
         popMenu.Items.Add(New ToolStripMenuItem(FrResource.GetText("FrmMain.btnAbout"), Nothing, Nothing, "btnAbout"))
         popMenu.Items.Add(New ToolStripMenuItem(FrResource.GetText("Reciter.btnExit"), Nothing, Nothing, "btnClose"))
 
-        Dim ConfigBtn As New ToolStripButton(Nothing, Nothing, Nothing, "btnSetting")
-        ConfigBtn.Image = FrResource.GetImage("rev_Setting.png")
-        ConfigBtn.ToolTipText = FrResource.GetText("btnSet")
-        Bar.Items.Add(ConfigBtn)
+        Dim ToolBtn As New ToolStripButton(Nothing, Nothing, Nothing, "btnSetting")
+        ToolBtn.Image = FrResource.GetImage("rev_Setting.png")
+        ToolBtn.ToolTipText = FrResource.GetText("btnSet")
+        Bar.Items.Add(ToolBtn)
 
-        ConfigBtn = New ToolStripButton(Nothing, Nothing, Nothing, "btnAddWordList")
-        ConfigBtn.Image = FrResource.GetImage("rev_AddWordList.png")
-        ConfigBtn.ToolTipText = FrResource.GetText("Reciter.btnAddStudy")
-        Bar.Items.Add(ConfigBtn)
+        ToolBtn = New ToolStripButton(Nothing, Nothing, Nothing, "btnAddWordList")
+        ToolBtn.Image = FrResource.GetImage("rev_AddWordList.png")
+        ToolBtn.ToolTipText = FrResource.GetText("Reciter.btnAddStudy")
+        Bar.Items.Add(ToolBtn)
 
-        ConfigBtn = New ToolStripButton(Nothing, Nothing, Nothing, "btnBackward")
-        ConfigBtn.Image = FrResource.GetImage("rev_backward.png")
-        ConfigBtn.ToolTipText = FrResource.GetText("Reciter.btnPre")
-        Bar.Items.Add(ConfigBtn)
+        ToolBtn = New ToolStripButton(Nothing, Nothing, Nothing, "btnBackward")
+        ToolBtn.Image = FrResource.GetImage("rev_backward.png")
+        ToolBtn.ToolTipText = FrResource.GetText("Reciter.btnPre")
+        Bar.Items.Add(ToolBtn)
 
-        ConfigBtn = New ToolStripButton(Nothing, Nothing, Nothing, "btnForward")
-        ConfigBtn.Image = FrResource.GetImage("rev_forward.png")
-        ConfigBtn.ToolTipText = FrResource.GetText("Reciter.btnNext")
-        Bar.Items.Add(ConfigBtn)
+        ToolBtn = New ToolStripButton(Nothing, Nothing, Nothing, "btnForward")
+        ToolBtn.Image = FrResource.GetImage("rev_forward.png")
+        ToolBtn.ToolTipText = FrResource.GetText("Reciter.btnNext")
+        Bar.Items.Add(ToolBtn)
 
         ' btnPause exists only as a ToolStripButton; ToolBar_ItemClick casts it to that type,
         ' so a menu item with this Name would fail the cast.
-        ConfigBtn = New ToolStripButton(Nothing, Nothing, Nothing, "btnPause")
-        ConfigBtn.Image = FrResource.GetImage("player_pause16.png")
-        ConfigBtn.ToolTipText = FrResource.GetText("Parler.btnPause")
-        Bar.Items.Add(ConfigBtn)
+        ToolBtn = New ToolStripButton(Nothing, Nothing, Nothing, "btnPause")
+        ToolBtn.Image = FrResource.GetImage("player_pause16.png")
+        ToolBtn.ToolTipText = FrResource.GetText("Parler.btnPause")
+        Bar.Items.Add(ToolBtn)
 
         Bar.Items.Add(New ToolStripSeparator)
 
@@ -121,10 +121,10 @@ Public Class Reciter
         Bar.Items.Add(SizeBtn)
 
         Bar.Items.Add(New ToolStripSeparator)
-        ConfigBtn = New ToolStripButton("X", Nothing, Nothing, "btnClose")
-        ConfigBtn.Alignment = ToolStripItemAlignment.Right
-        ConfigBtn.ToolTipText = FrResource.GetText("Reciter.btnExit")
-        Bar.Items.Add(ConfigBtn) 'close
+        ToolBtn = New ToolStripButton("X", Nothing, Nothing, "btnClose")
+        ToolBtn.Alignment = ToolStripItemAlignment.Right
+        ToolBtn.ToolTipText = FrResource.GetText("Reciter.btnExit")
+        Bar.Items.Add(ToolBtn) 'close
 
         PanelLeft = New Panel
         PanelRight = New Panel
