@@ -1,6 +1,3 @@
-Imports Peldatia.PeldaTiaShortcut
-
-
 Public Class optShortCuts
     Dim Config As Configuration
 
@@ -16,7 +13,7 @@ Public Class optShortCuts
 
     End Sub
 
-    Private Sub ctrlShortCuts_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub optShortCuts_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         With Config
             Me.tbIntellinput.KeyData = .ShortCut_IntelliInputOnOFF
             Me.tbMin.KeyData = .ShortCut_MiniMainFrm
