@@ -159,7 +159,7 @@ Public Class ParlerTests
 
     <Fact>
     Public Sub AnUnreachableBridgeGivesTheErrorText()
-        Dim field As FieldInfo = GetType(Translation).GetField("URL_TranslationBridgeRequst", BindingFlags.NonPublic Or BindingFlags.Static)
+        Dim field As FieldInfo = GetType(Translation).GetField("URL_TranslationBridgeRequest", BindingFlags.NonPublic Or BindingFlags.Static)
         Dim url As Object = field.GetValue(Nothing)
         field.SetValue(Nothing, "http://127.0.0.1:9/api/v2/translation/getconfig")
         Try

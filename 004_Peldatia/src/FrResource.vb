@@ -12,8 +12,8 @@ Imports System.Drawing
 Public Class FrResource
     Private Shared ourAssembly As Assembly
     Private Shared ourResManager As ResourceManager
-    Const defalutRes As String = "dat\res\Strings.zh-CHS"
-    Const prifixRes As String = "dat\res\Strings."
+    Const defaultRes As String = "dat\res\Strings.zh-CHS"
+    Const prefixRes As String = "dat\res\Strings."
     Const ourNamespace As String = "Peldatia."
     Public Shared EnableBig5 As Boolean
     Public Shared Sub Initialize()
@@ -32,15 +32,15 @@ Public Class FrResource
 
     Public Shared Function GetLocalResName() As String
         ' e.g. a stored "zh-CHT" gives "dat\res\Strings.zh-CHT".
-        Dim result As String = FrResource.prifixRes + CStr(SystemCtrl.RegReadData_User("Software\Francophonie\Eshelper\Miscellaneous", "Language", "zh-CHS"))
+        Dim result As String = FrResource.prefixRes + CStr(SystemCtrl.RegReadData_User("Software\Francophonie\Eshelper\Miscellaneous", "Language", "zh-CHS"))
         Dim fname As String = result + ".resources"
         Dim fullname As String = System.IO.Path.Combine(FrDataBase.FrDBConstants.ApplicationPath, fname)
 
         ' A missing chosen file falls back to the default. This only throws when the default is
         ' missing too. The fallback returns before the Big5 check.
         If Not IO.File.Exists(fullname) Then
-            If IO.File.Exists(System.IO.Path.Combine(FrDataBase.FrDBConstants.ApplicationPath, FrResource.defalutRes + ".resources")) Then
-                Return FrResource.defalutRes
+            If IO.File.Exists(System.IO.Path.Combine(FrDataBase.FrDBConstants.ApplicationPath, FrResource.defaultRes + ".resources")) Then
+                Return FrResource.defaultRes
             Else
                 Throw New Resources.MissingManifestResourceException("找不到资源文件，请重新运行安装程序。")
             End If
@@ -89,15 +89,13 @@ Public Class FrResource
         ' Embedded names carry the namespace prefix, e.g. "logo.png" is looked up as
         ' "Peldatia.logo.png".
         Dim stream As Stream = FrResource.ourAssembly.GetManifestResourceStream(FrResource.ourNamespace + resName)
-        Dim bitmap As New Bitmap(stream)
-        Return bitmap
+        Return New Bitmap(stream)
     End Function
 
     Public Shared Function GetIcon(ByVal resName As String) As Icon
         resName = FrResource.ourNamespace + resName
         Dim stream As Stream = FrResource.ourAssembly.GetManifestResourceStream(resName)
-        Dim result As New Icon(stream)
-        Return result
+        Return New Icon(stream)
     End Function
 
     '// returns a list of CultureInfo instances for which we have translations.
@@ -117,8 +115,7 @@ Public Class FrResource
 
                 Dim cult As String = file.Substring(idxStart, file.IndexOf(".resources") - idxStart)
 
-                Dim cinfo As New CultureInfo(cult)
-                result.Add(cinfo)
+                result.Add(New CultureInfo(cult))
             Catch
                 ' A bad file is reported, and the scan carries on with the rest.
                 MsgBox(file & "不是有效的资源文件", MsgBoxStyle.Critical, "西班牙语助手  ")

@@ -5,7 +5,7 @@
 Public Class StudyListSaveHTMLClass
 
     Private HtmlBODY As String
-    Private TableTemple As String
+    Private TableTemplate As String
 
     Private TableBody As New System.Text.StringBuilder
     Private count As Integer
@@ -14,7 +14,7 @@ Public Class StudyListSaveHTMLClass
 
     Sub New()
         HtmlBODY = FrResource.GetText("HtmlTemple.ExportPage")
-        TableTemple = FrResource.GetText("HtmlTemple.ExportTable")
+        TableTemplate = FrResource.GetText("HtmlTemple.ExportTable")
     End Sub
 
     Public Sub AddWord(ByVal word As String, ByVal exp As String, ByVal Adddate As String, ByVal rating As Integer)
@@ -22,7 +22,7 @@ Public Class StudyListSaveHTMLClass
         ' added gets @id 3.
         count = count + 1
         Dim RowHTML As String
-        RowHTML = TableTemple.Replace("@id", count.ToString())
+        RowHTML = TableTemplate.Replace("@id", count.ToString())
         RowHTML = RowHTML.Replace("@word", word)
         RowHTML = RowHTML.Replace("@time", Adddate)
         RowHTML = RowHTML.Replace("@rating", rating.ToString())

@@ -88,7 +88,7 @@ Public Class SystemKeyHookClass
     ''' Reset all hotkeys
     ''' </summary>
     ''' <remarks></remarks>
-    Private Sub FinilizeHotkeys()
+    Private Sub FinalizeHotkeys()
         For Each aid As Integer In HotKeyList
             UnregisterHotKey(hwnd, aid)
             GlobalDeleteAtom(aid)

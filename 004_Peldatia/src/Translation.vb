@@ -27,7 +27,7 @@ Public Class Translation
     "src_lang=en&dest_lang=@native", _
     "src_lang=auto&dest_lang=auto"}
 
-    Private Shared URL_TranslationBridgeRequst As String = "http://api.dict-bridge.example/api/v2/translation/getconfig"
+    Private Shared URL_TranslationBridgeRequest As String = "http://api.dict-bridge.example/api/v2/translation/getconfig"
     Private Shared URL_TranslationBridgeResponse As String = "http://api.dict-bridge.example/api/v2/translation/parseresult"
     Private Shared NativeLang As String = "es"
 
@@ -64,16 +64,16 @@ Public Class Translation
     Public Event OnGotExplainAsync As OnGotExplainAsyncEventHandler
     Const MAX_LEN As Integer = 490
 
-    Private Delegate Sub TranslateDelgate(ByVal s As FrDataBase.OnlineDicData, ByVal srcLang As String, ByVal destLang As String)
+    Private Delegate Sub TranslateDelegate(ByVal s As FrDataBase.OnlineDicData, ByVal srcLang As String, ByVal destLang As String)
 
     Public Sub StartTranslate(ByVal s As String, ByVal Lang As TranslateLanguages)
-        Dim sw As FrDataBase.OnlineDicData = New FrDataBase.OnlineDicData(-999, Nothing, s, False)
-        StartTranslate(sw, Lang)
+        Dim data As FrDataBase.OnlineDicData = New FrDataBase.OnlineDicData(-999, Nothing, s, False)
+        StartTranslate(data, Lang)
     End Sub
 
     Public Sub StartTranslate(ByVal s As FrDataBase.OnlineDicData, ByVal Lang As TranslateLanguages)
         Dim srcLang, destLang As String
-        Dim tn As New TranslateDelgate(AddressOf Translate)
+        Dim tn As New TranslateDelegate(AddressOf Translate)
         ' Auto is resolved here: Chinese text goes to the native language, and anything else
         ' goes to simplified Chinese.
         If Lang = TranslateLanguages.Auto Then
@@ -95,9 +95,9 @@ Public Class Translation
     ''' TranslateLanguages.
     ''' </summary>
     Public Sub StartTranslate(ByVal s As String, ByVal srcLang As String, ByVal destLang As String)
-        Dim tn As New TranslateDelgate(AddressOf Translate)
-        Dim sw As FrDataBase.OnlineDicData = New FrDataBase.OnlineDicData(-999, Nothing, s, False)
-        tn.BeginInvoke(sw, srcLang, destLang, Nothing, Nothing)
+        Dim tn As New TranslateDelegate(AddressOf Translate)
+        Dim data As FrDataBase.OnlineDicData = New FrDataBase.OnlineDicData(-999, Nothing, s, False)
+        tn.BeginInvoke(data, srcLang, destLang, Nothing, Nothing)
     End Sub
 
     Private Sub Translate(ByVal s As FrDataBase.OnlineDicData, ByVal srcLang As String, ByVal destLang As String)
@@ -123,8 +123,8 @@ Public Class Translation
     ''' </summary>
     Private Function SignedUrl(ByVal para As String) As String
         Dim myid As String = "FormsAuthentication" & para & "SHA1"
-        Dim md5 As String = FormsAuthentication.HashPasswordForStoringInConfigFile(myid, "SHA1")
-        para = para & "&t=" & md5 & "CF9"
+        Dim sha1 As String = FormsAuthentication.HashPasswordForStoringInConfigFile(myid, "SHA1")
+        para = para & "&t=" & sha1 & "CF9"
         Return para
     End Function
 
@@ -162,7 +162,7 @@ Public Class Translation
                         .Replace("@appid", "YOUR_APP_ID") _
                         .Replace("@applang", NativeLang)
                 web.Encoding = System.Text.Encoding.UTF8
-                result = web.UploadString(URL_TranslationBridgeRequst, postString)
+                result = web.UploadString(URL_TranslationBridgeRequest, postString)
                 ' This config's version is compared with localTranslationVersion on the next call.
                 transConfig = LitJson.JsonMapper.ToObject(Of Global.Quavefen.LibWeb.Models.Api.TranslationConfig)(result)
             Else
@@ -209,7 +209,7 @@ Public Class Translation
     ''' Returns the HTML-decoded value that follows the first "translatedText" token. Without
     ''' one it returns the TransError2 text.
     ''' </summary>
-    Private Function PraseJSresult(ByVal s As String) As String
+    Private Function ParseJSresult(ByVal s As String) As String
         Dim r As New LitJson.JsonReader(s)
         While r.Read
             If r.Value IsNot Nothing Then

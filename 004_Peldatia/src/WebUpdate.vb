@@ -10,7 +10,7 @@ Imports Microsoft.Win32
 Imports Peldatia.FrDataBase
 
 Public Class WebUpdate
-#Region "  Public Variables and Constrant   "
+#Region "  Public Variables and Constants   "
     Public DicVer As String
     Public AppVer As String
     Public CurrentAppVer As String = Application.ProductVersion

@@ -225,7 +225,7 @@ Implements IDisposable
     ''' highlighted cell ends in the closing span tag, so its suffix test fails and no stem line is
     ''' added.
     ''' </summary>
-    Private Sub AppendSufix(ByVal ByValpWhichCg As Integer, ByRef cgExp As String, ByRef currentCGData As CGData)
+    Private Sub AppendSuffix(ByVal pWhichCg As Integer, ByRef cgExp As String, ByRef currentCGData As CGData)
 
         Select Case currentCGData.WhichCg
             Case 2
@@ -476,22 +476,23 @@ Implements IDisposable
     ''' </summary>
     Private Function FindCGByIdx(ByVal CGToFind As String) As DBIndex
         Dim CompRes As Integer, Bottom As Integer = 1 '１基点dic索引下限
-        Dim stopp As Integer = Database.RecordCount  'ultimo record della tabella
+        Dim Top As Integer = Database.RecordCount  'ultimo record della tabella
 
-        Dim Mid As Integer
+        Dim Middle As Integer
         Dim midCGPos As DBIndex
         FindCGByIdx = Nothing
 
-        Do While Bottom <= stopp
-            Mid = (Bottom + stopp) \ 2
-            midCGPos = GetCGIdx(Mid)
+        Do While Bottom <= Top
+            Middle = (Bottom + Top) \ 2
+            midCGPos = GetCGIdx(Middle)
             CompRes = IndexOprt.MyCompare(midCGPos.Idx, CGToFind)
             If CompRes = 0 Then
                 Return midCGPos
             ElseIf CompRes < 0 Then
-                Bottom = Mid + 1
+                Bottom = Middle + 1
             Else
-                stopp = Mid - 1 : End If
+                Top = Middle - 1
+            End If
         Loop
         Return midCGPos
     End Function
@@ -499,7 +500,7 @@ Implements IDisposable
 #Region "Get CG Verb Original Form"
 
     Public Function GetCGOrgVerb(ByVal cgIdx As DBIndex, ByRef VerbCategory As List(Of String), Optional ByVal chineseCat As Boolean = False) As List(Of String)
-        Dim pCgOrginalVerb As New List(Of String)
+        Dim pCgOriginalVerb As New List(Of String)
         ' four colum  <category>#<infinitif form of the verb>@<asc of the verb index>
         If VerbCategory Is Nothing Then VerbCategory = New List(Of String)
 
@@ -526,13 +527,13 @@ Implements IDisposable
                     Else
                         VerbCategory.Add(CGCategoryList(GetCgListIdx(cgtype)).ToString)
                     End If
-                    pCgOrginalVerb.Add(orgcgs(iorgcgs).Substring(0, InStr(orgcgs(iorgcgs), "@") - 1))
+                    pCgOriginalVerb.Add(orgcgs(iorgcgs).Substring(0, InStr(orgcgs(iorgcgs), "@") - 1))
                     Exit For
                 End If
             Next
         Next
 
-        Return pCgOrginalVerb
+        Return pCgOriginalVerb
     End Function
 #End Region
 
@@ -633,21 +634,21 @@ Implements IDisposable
     End Function
 
     Public Function LocateWhichCG(ByRef CgTxt As String, ByRef currentCGData As CGData) As Integer
-        Dim ipCGrecositions As Integer
+        Dim ipCGmajor As Integer
         'locate which cg form in the columns
-        For ipCGrecositions = 0 To 10
+        For ipCGmajor = 0 To 10
             Dim ipCGminor As Integer
             For ipCGminor = 0 To 8
                 ' A cell matches with or without a leading "j'", since stored first-person forms
                 ' keep their elision.
-                If (currentCGData.cgStructure(ipCGrecositions, ipCGminor) <> Nothing) AndAlso (IndexOprt.RemoveAccentForIdx(currentCGData.cgStructure(ipCGrecositions, ipCGminor)) = CgTxt OrElse IndexOprt.RemoveAccentForIdx(currentCGData.cgStructure(ipCGrecositions, ipCGminor)) = "j'" & CgTxt) Then
+                If (currentCGData.cgStructure(ipCGmajor, ipCGminor) <> Nothing) AndAlso (IndexOprt.RemoveAccentForIdx(currentCGData.cgStructure(ipCGmajor, ipCGminor)) = CgTxt OrElse IndexOprt.RemoveAccentForIdx(currentCGData.cgStructure(ipCGmajor, ipCGminor)) = "j'" & CgTxt) Then
                     ' CgTxt is replaced with the stored, accented form that matched.
-                    CgTxt = currentCGData.cgStructure(ipCGrecositions, ipCGminor).Trim
-                    currentCGData.WhichCg = ipCGrecositions
-                    Return GetCgListIdx(ipCGrecositions)
+                    CgTxt = currentCGData.cgStructure(ipCGmajor, ipCGminor).Trim
+                    currentCGData.WhichCg = ipCGmajor
+                    Return GetCgListIdx(ipCGmajor)
                 End If
             Next ipCGminor
-        Next ipCGrecositions
+        Next ipCGmajor
         Return Nothing
     End Function
 
@@ -717,7 +718,7 @@ Implements IDisposable
 
         CG_GenerateBody(currentCGData, _cgExplainTmp)
 
-        AppendSufix(currentCGData.WhichCg, _cgExplainTmp, currentCGData)
+        AppendSuffix(currentCGData.WhichCg, _cgExplainTmp, currentCGData)
 
 
         Dim _cgCategory As Integer = GetCgListIdx(currentCGData.WhichCg)
