@@ -105,10 +105,9 @@ Public Class SpeechClass
         ' new save only after OnConvertFinish.
         tmpFileName = FrDataBase.FrDBConstants.myUserAppDataPath & "\" & DateAndTime.Now.Ticks.ToString & ".wav"
         If IO.File.Exists(tmpFileName) Then IO.File.Delete(tmpFileName)
-        Dim FileMode As Speech.SpeechStreamFileMode = SpeechStreamFileMode.SSFMCreateForWrite
         Dim fs As SpFileStream = New SpFileStream
 
-        fs.Open(tmpFileName, FileMode, False)
+        fs.Open(tmpFileName, SpeechStreamFileMode.SSFMCreateForWrite, False)
         TTS.AudioOutputStream = fs
         TTS.Speak(s, Speech.SpeechVoiceSpeakFlags.SVSFDefault)
         ' Blocks until all text is written, so the stream is complete before Close.
@@ -120,7 +119,7 @@ Public Class SpeechClass
         TTS.AudioOutput = TTS.GetAudioOutputs().Item(0)
 
         ' 开线程转换
-        Dim d As ConvertMp3Delgate = New ConvertMp3Delgate(AddressOf SaveToMp3)
+        Dim d As ConvertMp3Delegate = New ConvertMp3Delegate(AddressOf SaveToMp3)
         ' Runs on a thread-pool thread, and OnConvertFinish is raised there. Form handlers
         ' must marshal to the UI thread.
         d.BeginInvoke(_OutFileName, Nothing, Nothing)
@@ -142,17 +141,15 @@ Public Class SpeechClass
             New IO.FileStream(_OutFileName, IO.FileMode.Create), _
             wtConfig)
 
-            Dim ss As Byte()
+            Dim buffer As Byte()
             ' ReDim takes an upper bound, so the buffer holds OptimalBufferSize + 1 bytes.
-            ReDim ss(writer.OptimalBufferSize)
-            Dim read As Integer, total As Integer
-            Dim streamLen As Long = w.Length
+            ReDim buffer(writer.OptimalBufferSize)
+            Dim read As Integer
 
             While True
-                read = w.Read(ss, 0, ss.Length)
+                read = w.Read(buffer, 0, buffer.Length)
                 If read <= 0 Then Exit While
-                writer.Write(ss, 0, read)
-                total = total + read
+                writer.Write(buffer, 0, read)
             End While
             writer.Close()
             w.Close()
@@ -165,7 +162,7 @@ Public Class SpeechClass
         End Try
     End Sub
 
-    Private Delegate Sub ConvertMp3Delgate(ByVal _OutFileName As String)
+    Private Delegate Sub ConvertMp3Delegate(ByVal _OutFileName As String)
 #End Region
 
     Public Event OnAudioStart()

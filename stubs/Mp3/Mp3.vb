@@ -46,12 +46,6 @@ Namespace WaveLib
             Loop
         End Sub
 
-        Public ReadOnly Property Length() As Long
-            Get
-                Return dataLength
-            End Get
-        End Property
-
         Public Function Read(ByVal buffer() As Byte, ByVal offset As Integer, ByVal count As Integer) As Integer
             Dim left As Long = dataStart + dataLength - reader.BaseStream.Position
             Return reader.Read(buffer, offset, CInt(Math.Min(count, left)))
