@@ -1,7 +1,6 @@
 Option Explicit On
 Option Strict On
 Imports System.Text
-Imports libc
 Imports System.Net
 Imports HtmlAgilityPack
 
@@ -136,8 +135,8 @@ Public Class OnlineDataOutput
 
             xnode = xml.SelectSingleNode("/response/firstimg")
             If xnode IsNot Nothing AndAlso xnode.InnerText <> "null" Then
-                Dim imgtml As String = "<div style=""float:left;padding:0 10px 0 5px""><img src=""@img"" /></div>"
-                data.Explain = data.Explain.Replace("<!--img-->", imgtml.Replace("@img", WebUtility.HtmlEncode(xnode.InnerText)))
+                Dim imgHtml As String = "<div style=""float:left;padding:0 10px 0 5px""><img src=""@img"" /></div>"
+                data.Explain = data.Explain.Replace("<!--img-->", imgHtml.Replace("@img", WebUtility.HtmlEncode(xnode.InnerText)))
             End If
         End If
         Return True

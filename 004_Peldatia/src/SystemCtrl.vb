@@ -1,7 +1,6 @@
 Imports System.Text
 Imports System.Runtime.InteropServices
 Imports System.Drawing
-Imports libc
 Imports System.IO
 Imports System.Diagnostics
 Imports Microsoft.Win32
@@ -23,6 +22,7 @@ Public Class SystemCtrl
     Private Const MIN_Sentence_LEN As Integer = 20
     Private Const IME_CMODE_FULLSHAPE As Integer = &H8
     Private Const IME_CHOTKEY_SHAPE_TOGGLE As Integer = &H11
+    Private Const WM_CLOSE = &H10
 
     Public Declare Function GetCursorPos Lib "user32" Alias "GetCursorPos" (ByRef lpPoint As Point) As Integer
     Private Declare Function GetWindowsDirectory Lib "kernel32" Alias "GetWindowsDirectoryA" (ByVal lpBuffer As _
@@ -196,14 +196,14 @@ Public Class SystemCtrl
     End Function
     Public Shared Function CheckCharType(ByVal c As Char) As DBEnums.CHAR_TYPE
         c = Char.ToLower(c)
-        Dim [cInt] As Integer = Asc(c)
-        If (([cInt] >= 97 AndAlso [cInt] <= 122) OrElse ("ñçœæàâáïéèêëîíôóöúüûùäß".Contains(c))) Then
+        Dim code As Integer = Asc(c)
+        If ((code >= 97 AndAlso code <= 122) OrElse ("ñçœæàâáïéèêëîíôóöúüûùäß".Contains(c))) Then
             Return DBEnums.CHAR_TYPE.WESTEN_CHAR
         ElseIf (c = "'"c OrElse c = "’" OrElse c = "-") Then
             Return DBEnums.CHAR_TYPE.GUILLEMET
-        ElseIf ([cInt] < 0) Then
+        ElseIf (code < 0) Then
             Return DBEnums.CHAR_TYPE.CHINESE_CHAR
-        ElseIf ([cInt] = 32) Then
+        ElseIf (code = 32) Then
             Return DBEnums.CHAR_TYPE.SPACE
         End If
         Return DBEnums.CHAR_TYPE.OTHER
@@ -459,7 +459,7 @@ Public Class SystemCtrl
 
     Public Shared Sub CloseMainForm()
         Dim handle As Integer = FindWindow(Nothing, "西班牙语助手  ")
-        SendMessage(handle, VK_SHIFT, 0, 0)
+        SendMessage(handle, WM_CLOSE, 0, 0)
     End Sub
     Public Shared Function CheckRunOnce(ByVal AppClassName As String, ByVal AppName As String) As Integer
         Dim mainHandle As Integer
@@ -475,7 +475,7 @@ Public Class SystemCtrl
     Public Shared Sub CloseSplash()
         Dim handle As Integer = FindWindow("Peldatia_Splash", "")
         If (handle <> 0) Then
-            SendMessage(handle, VK_SHIFT, 0, 0)
+            SendMessage(handle, WM_CLOSE, 0, 0)
         End If
     End Sub
     Public Shared Function GetWindowClass(ByVal hwnd As Integer) As String
@@ -787,16 +787,16 @@ Public Class SystemCtrl
         EnumChildWindows(hwnd, AddressOf EnumChild, IntPtr.Zero)
     End Sub
     Public Shared Sub FixIME(ByVal h As Integer)
-        Dim i As Integer = ImmGetContext(h)
+        Dim context As Integer = ImmGetContext(h)
         Dim fret As Boolean
-        Dim cut As Integer
-        Dim wtf As Integer
-        If (ImmGetOpenStatus(i) = True) Then
-            cut = 0
-            wtf = 0
-            fret = ImmGetConversionStatus(i, cut, wtf)
+        Dim conversionMode As Integer
+        Dim sentenceMode As Integer
+        If (ImmGetOpenStatus(context) = True) Then
+            conversionMode = 0
+            sentenceMode = 0
+            fret = ImmGetConversionStatus(context, conversionMode, sentenceMode)
             If (fret = True) Then
-                If ((cut And IME_CMODE_FULLSHAPE) > 0) Then
+                If ((conversionMode And IME_CMODE_FULLSHAPE) > 0) Then
                     ImmSimulateHotKey(h, IME_CHOTKEY_SHAPE_TOGGLE)
                 End If
 
