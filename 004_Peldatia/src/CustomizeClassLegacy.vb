@@ -121,16 +121,16 @@ Public Class CustomizeClassLegacy
         Else
             If dbidx.RecordType = DBEnums.RecordItem_TYPE.DIC_Item OrElse dbidx.RecordType = DBEnums.RecordItem_TYPE.Phrase_Item Then
                 'SpanDict
-                Dim sss As DBIndex = dicFetch.GetDicIdx(dbidx.RecordId, dbidx.LibID)
-                If IndexOprt.MyCompare(sss.Word, dbidx.Word) <> 0 Then
+                Dim dicIdx As DBIndex = dicFetch.GetDicIdx(dbidx.RecordId, dbidx.LibID)
+                If IndexOprt.MyCompare(dicIdx.Word, dbidx.Word) <> 0 Then
                     ' Searches by word in the main database only. On failure dbidx stays the
                     ' stored index.
-                    If dicFetch.MainDataBase.GetDicIdx(dbidx.Word, False, sss) Then
-                        dbidx = sss
+                    If dicFetch.MainDataBase.GetDicIdx(dbidx.Word, False, dicIdx) Then
+                        dbidx = dicIdx
                     End If
                 Else
-                    sss.RecordType = dbidx.RecordType
-                    dbidx = sss
+                    dicIdx.RecordType = dbidx.RecordType
+                    dbidx = dicIdx
                 End If
 
             Else

@@ -90,11 +90,11 @@ Public Class CustomizeListItemSQL
     Property CategoryTagLine As String
         Get
             ' Each tag is prefixed with "@", so [0, 5] gives "@0@5" and an empty list gives "".
-            Dim tagl = ""
+            Dim tagLine = ""
             For i = 0 To CategoryTag.Count - 1
-                tagl &= "@" & CategoryTag(i).ToString
+                tagLine &= "@" & CategoryTag(i).ToString
             Next
-            Return tagl
+            Return tagLine
         End Get
         Set(ByVal value As String)
 

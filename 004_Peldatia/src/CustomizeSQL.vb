@@ -22,20 +22,18 @@ Public Class CustomizeSQL
 
     Public Sub New()
         Dim dbfile As String = IO.Path.Combine(FrDataBase.FrDBConstants.myUserAppDataPath, "study.db")
-        Dim create_db As Boolean = IO.File.Exists(dbfile)
         ' An existing file is opened without schema creation. Only a missing file gets the tables
         ' built by InitSQLDB.
-        If create_db Then
+        If IO.File.Exists(dbfile) Then
             sqlConn = New SQLiteConnection("Data Source=" + dbfile)
-            create_db = CType(SqlExecuteScalar("SELECT value FROM [app_config] WHERE key = ""dbver"" LIMIT 1"), Integer) < CURRENT_DB_VER
-            If create_db Then UpgradeSQLDB()
+            If CType(SqlExecuteScalar("SELECT value FROM [app_config] WHERE key = ""dbver"" LIMIT 1"), Integer) < CURRENT_DB_VER Then UpgradeSQLDB()
         Else
             sqlConn = New SQLiteConnection("Data Source=" + dbfile)
             InitSQLDB()
         End If
         ' The legacy migration is attempted on every construction. It does work only when
         ' CustomizeClassLegacy.LoadLists returns True.
-        UpdradeLegacyDB()
+        UpgradeLegacyDB()
     End Sub
 
     Private Sub InitSQLDB()
@@ -102,14 +100,14 @@ Public Class CustomizeSQL
     Private Function SqlExecuteScalar(ByVal cmd As String) As Object
         sqlConn.Open()
         Dim reVal As Object
-        Dim slitecmd As SQLiteCommand = sqlConn.CreateCommand()
-        slitecmd.CommandText = cmd
-        reVal = slitecmd.ExecuteScalar()
+        Dim sqliteCmd As SQLiteCommand = sqlConn.CreateCommand()
+        sqliteCmd.CommandText = cmd
+        reVal = sqliteCmd.ExecuteScalar()
         sqlConn.Close()
         Return reVal
     End Function
 
-    Private Function UpdradeLegacyDB() As Boolean
+    Private Function UpgradeLegacyDB() As Boolean
         Dim listcont As New CustomizeClassLegacy()
         Dim dbfile As String
         If listcont.LoadLists() Then
@@ -1305,8 +1303,8 @@ Public Class CustomizeSQL
             ' top-level node.
             Dim xmlparent As Xml.XmlNode = myXMLDoc.ChildNodes(2).ChildNodes(0)
             If xmlparent Is Nothing Then Return False
-            Dim xmlldoc As Xml.XmlNodeList = xmlparent.ChildNodes
-            For Each xmlItem As Xml.XmlNode In xmlldoc
+            Dim xmlItems As Xml.XmlNodeList = xmlparent.ChildNodes
+            For Each xmlItem As Xml.XmlNode In xmlItems
                 Dim reItem As CustomizeListItemSQL
                 reItem = New CustomizeListItemSQL()
                 ' Each item has its own Try, so a malformed entry is skipped without being counted

@@ -70,8 +70,7 @@ Public Class SyncManager
     Shared Sub SendMsgToListMng()
         Const WM_SYNCMSG As Integer = &H402
         Dim hwnd As Integer = SystemCtrl.FindWindow(Nothing, FrResource.GetText("ListMng.Text") + "西班牙语助手  ").ToInt32()
-        If hwnd = 0 Then
-        Else
+        If hwnd <> 0 Then
             SystemCtrl.SendMessage(hwnd, WM_SYNCMSG, 0, 0)
         End If
     End Sub
@@ -81,8 +80,8 @@ Public Class SyncManager
 
         currentRequest = HttpWebRequest.Create("http://api.dictsync.example/api/v2/customize/sync")
         currentRequest.Method = "POST"
-        Dim authh As String = Me.GenerateAuthorizationHead("http://api.dictsync.example/api/v2/customize/sync")
-        currentRequest.Headers.Add("Authorization", authh)
+        Dim authorization As String = Me.GenerateAuthorizationHead("http://api.dictsync.example/api/v2/customize/sync")
+        currentRequest.Headers.Add("Authorization", authorization)
         currentRequest.BeginGetRequestStream(AddressOf Me.BeginStartSyncRequest, currentRequest)
 
     End Function
@@ -154,8 +153,7 @@ Public Class SyncManager
         Dim encryptKey As String = "YOUR_HMAC_KEY"
         Dim hmac As New System.Security.Cryptography.HMACSHA1(Encoding.UTF8.GetBytes(encryptKey))
         Dim hashBytes As Byte() = hmac.ComputeHash(Encoding.UTF8.GetBytes(encryptText))
-        Dim res As String = Convert.ToBase64String(hashBytes)
-        Return res
+        Return Convert.ToBase64String(hashBytes)
     End Function
 
     Public Function ParseSyncXML(ByVal s As String) As Boolean

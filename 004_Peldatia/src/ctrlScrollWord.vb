@@ -77,7 +77,7 @@ Public Class ctrlScrollWord
     ' Timer.Interval must be at least 1, so Rev_ScrollSpeed must stay below 200; a speed of 150
     ' gives a 50 ms tick.
     t.Interval = 200 - _config.Rev_ScrollSpeed
-    AddHandler t.Tick, AddressOf ScrollThread
+    AddHandler t.Tick, AddressOf ScrollTimer_Tick
     t.Start()
   End Sub
   Private Sub ctrlScrollWord_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Disposed
@@ -112,11 +112,11 @@ Public Class ctrlScrollWord
       _config.Rev_CuttentDicEncrypted = False
       Return False
     End If
-    Dim t() As String
+    Dim header() As String
     Try
       sr = New IO.StreamReader(New IO.FileStream(Filename, IO.FileMode.Open, IO.FileAccess.Read))
-      t = sr.ReadLine().Split("@".ToCharArray)
-      _config.Rev_CuttentDicEncrypted = (t(0) = "1")
+      header = sr.ReadLine().Split("@".ToCharArray)
+      _config.Rev_CuttentDicEncrypted = (header(0) = "1")
       Return True
     Catch ex As Exception
       If sr IsNot Nothing Then sr.Close()
@@ -204,7 +204,7 @@ Public Class ctrlScrollWord
   ''' Single-line mode moves 2 px per tick and loads the next word once the label is fully past the
   ''' left edge. The first item starts at x = 10 and others enter from the right edge.
   ''' </summary>
-  Private Sub ScrollThread(ByVal sender As Object, ByVal e As System.EventArgs)
+  Private Sub ScrollTimer_Tick(ByVal sender As Object, ByVal e As System.EventArgs)
     If _config.Rev_ScrollMethod = 0 Then
       '滚动方式为"单行"
 
@@ -333,20 +333,17 @@ Public Class ctrlScrollWord
   ''' </summary>
   Public ReadOnly Property currentWord() As String
     Get
-      Dim CurrentWordLine As RevWordListItem = WordList(CurrentIdx)
-      Return CurrentWordLine.Word
+      Return WordList(CurrentIdx).Word
     End Get
   End Property
   Public ReadOnly Property currentLine() As String
     Get
-      Dim CurrentWordLine As RevWordListItem = WordList(CurrentIdx)
-      Return CurrentWordLine.OrgLine
+      Return WordList(CurrentIdx).OrgLine
     End Get
   End Property
   Public ReadOnly Property currentExp() As String
     Get
-      Dim CurrentWordLine As RevWordListItem = WordList(CurrentIdx)
-      Return CurrentWordLine.Exp(_config.Rev_CuttentDicEncrypted)
+      Return WordList(CurrentIdx).Exp(_config.Rev_CuttentDicEncrypted)
     End Get
   End Property
 

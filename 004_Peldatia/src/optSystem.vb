@@ -76,14 +76,14 @@ Public Class optSystem
                     cbCssColor.Items.Add(lbi)
 
                     ' The comparison is exact and case-sensitive, against the bare file name
-                    ' stored at 284.
+                    ' stored by UnloadMe.
                     If FileNameWithoutPath = CurrentStyleName Then
                         cbCssColor.SelectedItem = lbi
                     End If
                 End If
 
                 ' This runs on every pass, so the first style stays selected only until a later
-                ' file matches the stored name. SelectedItem at 249 then replaces it.
+                ' file matches the stored name. The SelectedItem above then replaces it.
                 If cbCssColor.SelectedIndex = -1 AndAlso cbCssColor.Items.Count > 0 Then cbCssColor.SelectedIndex = 0
 
                 StreamReader.Close()
