@@ -47,20 +47,20 @@ Public Class ClsRevData
     Function AssignRevStructure(ByVal str As String) As RevStructure
         ' Splits on either ' or #. With fewer than six fields, or no line at all (Nothing past the
         ' end of the file), the function returns an empty structure with ID 0.
-        Dim Stru() As String = If(str, "").Split("'#".ToCharArray)
+        Dim fields() As String = If(str, "").Split("'#".ToCharArray)
 
-        If Stru.GetUpperBound(0) < 5 Then Exit Function
+        If fields.GetUpperBound(0) < 5 Then Exit Function
 
         With AssignRevStructure
             '以下是将文件中的内容赋值到Structure.
-            .Word = Stru(0)
-            .Exp = Stru(1)
-            .AddTime = Stru(2)
+            .Word = fields(0)
+            .Exp = fields(1)
+            .AddTime = fields(2)
             ' Text fields convert implicitly to Date and Integer, and text that cannot be
             ' converted throws.
-            .Know = Stru(3)
-            .Phonetic = Stru(4)
-            .ID = Stru(5)
+            .Know = fields(3)
+            .Phonetic = fields(4)
+            .ID = fields(5)
         End With
     End Function
 

@@ -107,12 +107,12 @@ Public Class CustomizeClassLegacy
             'RealCG
             Dim TestIdx As DBIndex = cgFetch.GetCGIdx(dbidx.RecordId)
             If IndexOprt.MyCompare(dbidx.Word, TestIdx.Word) <> 0 Then
-                Dim _savets As DBEnums.RecordItem_TYPE = dbidx.RecordType
+                Dim savedType As DBEnums.RecordItem_TYPE = dbidx.RecordType
                 Dim thisIdx As DBIndex = cgFetch.FindCG(dbidx.Word)
                 If thisIdx IsNot Nothing Then
                     dbidx = thisIdx
                     ' The saved record type is put back onto the index found by word.
-                    dbidx.RecordType = _savets
+                    dbidx.RecordType = savedType
                 End If
             Else
                 TestIdx.RecordType = dbidx.RecordType
@@ -237,15 +237,15 @@ Public Class CustomizeClassLegacy
                 CusExp = TotalWord.Split(SplitChar)
                 TempByte = Nothing
 
-                Dim _hlcount As Integer
+                Dim highlightCount As Integer
                 fr.Seek(thisHeader.Anno_StartPos, SeekOrigin.Begin)
                 For i = 0 To thisHeader.Anno_Count - 1
                     Dim cil As New CustomizeListItem(True)
                     cil.Word = AllWords(i)
                     cil.CusExp = CusExp(i)
                     ReadListItem(cil, br)
-                    _hlcount = br.ReadInt32
-                    For thishl As Integer = 0 To _hlcount - 1
+                    highlightCount = br.ReadInt32
+                    For thishl As Integer = 0 To highlightCount - 1
                         Dim strLen As Integer = br.ReadInt32
                         ReDim TempByte(strLen - 1)
                         br.Read(TempByte, 0, strLen)
@@ -332,12 +332,12 @@ Public Class CustomizeClassLegacy
             ' the error. Errors during this recovery are swallowed.
             Try
                 If fr Is Nothing = False Then fr.Close()
-                Dim _filename As String = Environment.GetFolderPath( _
+                Dim desktopCopy As String = Environment.GetFolderPath( _
                                                    Environment.SpecialFolder.DesktopDirectory) _
                                                    + "\PeldatiaLists.bin"
 
-                If IO.File.Exists(_filename) = True Then IO.File.Delete(_filename)
-                File.Copy((FrDBConstants.myUserAppDataPath + "\Lists.bin"), _filename)
+                If IO.File.Exists(desktopCopy) = True Then IO.File.Delete(desktopCopy)
+                File.Copy((FrDBConstants.myUserAppDataPath + "\Lists.bin"), desktopCopy)
 
                 ' Same value the Sync_LastSyncTime getter returns when nothing is stored.
                 Sync_LastSyncTime = 125911296000000000L
@@ -495,15 +495,15 @@ Public Class CustomizeClassLegacy
                     ' second. Each string is an Int32 byte length followed by its UTF-8 bytes.
                     ' HighLightColor must hold at least as many entries as HighLightStr.
                     bw.Write(.HighLightStr.Count)
-                    Dim _tmp As Byte()
+                    Dim itemBytes As Byte()
                     For i As Integer = 0 To .HighLightStr.Count - 1
-                        _tmp = System.Text.Encoding.UTF8.GetBytes(.HighLightColor.Item(i))
-                        bw.Write(_tmp.Length)
-                        bw.Write(_tmp)
+                        itemBytes = System.Text.Encoding.UTF8.GetBytes(.HighLightColor.Item(i))
+                        bw.Write(itemBytes.Length)
+                        bw.Write(itemBytes)
 
-                        _tmp = System.Text.Encoding.UTF8.GetBytes(.HighLightStr.Item(i))
-                        bw.Write(_tmp.Length)
-                        bw.Write(_tmp)
+                        itemBytes = System.Text.Encoding.UTF8.GetBytes(.HighLightStr.Item(i))
+                        bw.Write(itemBytes.Length)
+                        bw.Write(itemBytes)
                     Next
                 End If
             End With
@@ -786,12 +786,12 @@ Public Class CustomizeClassLegacy
             myCusListItem.IsItemDeleted = False
         End If
 
-        Dim _form As New frmAnnoAdd(myCusListItem.CusExp, myCusListItem.Word)
-        If _form.ShowDialog = Windows.Forms.DialogResult.OK Then
-            myCusListItem.CusExp = _form.myAnnoText
+        Dim noteDialog As New frmAnnoAdd(myCusListItem.CusExp, myCusListItem.Word)
+        If noteDialog.ShowDialog = Windows.Forms.DialogResult.OK Then
+            myCusListItem.CusExp = noteDialog.myAnnoText
             Call PerformAutoSave()
         End If
-        _form.Dispose()
+        noteDialog.Dispose()
 
     End Sub
 

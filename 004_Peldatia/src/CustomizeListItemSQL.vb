@@ -37,22 +37,22 @@ Public Class CustomizeListItemSQL
     End Sub
 
     Function GetClone() As CustomizeListItemSQL
-        Dim sqli As New CustomizeListItemSQL
-        sqli.dbidx = dbidx.GetClone()
-        sqli.HighlightLine = Me.HighlightLine
-        sqli.LegacyHighlight = Me.LegacyHighlight
+        Dim clone As New CustomizeListItemSQL
+        clone.dbidx = dbidx.GetClone()
+        clone.HighlightLine = Me.HighlightLine
+        clone.LegacyHighlight = Me.LegacyHighlight
         ' The clone gets the same list instance, not a copy, so tag changes on either item show on
         ' both. This also replaces the default tag that New added.
-        sqli.CategoryTag = Me.CategoryTag
-        sqli.Rating = Me.Rating
-        sqli.ItemAddtime = Me.ItemAddtime
-        sqli.Tombstone = Me.Tombstone
-        sqli.LocalTimestamp = Me.LocalTimestamp
-        sqli.ServerTimestamp = Me.ServerTimestamp
-        sqli.LocalUpdate = Me.LocalUpdate
-        sqli.Note = Me.Note
-        sqli.userExp = Me.userExp
-        Return sqli
+        clone.CategoryTag = Me.CategoryTag
+        clone.Rating = Me.Rating
+        clone.ItemAddtime = Me.ItemAddtime
+        clone.Tombstone = Me.Tombstone
+        clone.LocalTimestamp = Me.LocalTimestamp
+        clone.ServerTimestamp = Me.ServerTimestamp
+        clone.LocalUpdate = Me.LocalUpdate
+        clone.Note = Me.Note
+        clone.userExp = Me.userExp
+        Return clone
     End Function
 
 
@@ -101,13 +101,13 @@ Public Class CustomizeListItemSQL
             ' Empty and non-numeric pieces are skipped and duplicates are dropped. For example,
             ' "@0@5@5@x" gives [0, 5].
             CategoryTag.Clear()
-            Dim tagls = value.Split("@"c)
-            Dim itmp As Long
-            For i = 0 To tagls.Length - 1
-                If tagls(i).Length > 0 Then
-                    itmp = 0
-                    If Long.TryParse(tagls(i), itmp) Then
-                        If Not CategoryTag.Contains(itmp) Then CategoryTag.Add(itmp)
+            Dim tags = value.Split("@"c)
+            Dim tag As Long
+            For i = 0 To tags.Length - 1
+                If tags(i).Length > 0 Then
+                    tag = 0
+                    If Long.TryParse(tags(i), tag) Then
+                        If Not CategoryTag.Contains(tag) Then CategoryTag.Add(tag)
                     End If
                 End If
             Next
@@ -133,8 +133,8 @@ Public Class CustomizeListItemSQL
             Try
                 cgFetch.GetCGDATA(dbidx.LibID, dbidx, False)
                 cgFetch.currentCGData.WhichCg = dbidx.WhichCg
-                Dim ttl As String = cgFetch.CGCategoryList(cgFetch.GetCgListIdx(dbidx.WhichCg)).ToString
-                ret = " （" & ttl & "） " & vbCrLf & cgFetch.CG_Generate(True, cgFetch.currentCGData)
+                Dim category As String = cgFetch.CGCategoryList(cgFetch.GetCgListIdx(dbidx.WhichCg)).ToString
+                ret = " （" & category & "） " & vbCrLf & cgFetch.CG_Generate(True, cgFetch.currentCGData)
                 ret = DicData.FilteHTML(ret, True)
             Catch ex As Exception
 
