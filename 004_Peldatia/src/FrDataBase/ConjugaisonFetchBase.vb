@@ -50,7 +50,7 @@ Implements IDisposable
     End Property
 
 
-#Region "Conjugaision Fetch"
+#Region "Conjugaison Fetch"
 
     '0. 直陈式 现在时    Indicatif Present                      1
     '1. 直陈式 过去时    Indicatif Passé Composé               11
@@ -151,7 +151,7 @@ Implements IDisposable
         End Get
     End Property
 
-#Region "Generate Conjugaision"
+#Region "Generate Conjugaison"
 
     Private Sub CGWriteCaraTxt(ByRef cgMainTmp As String, ByRef currentCGData As CGData)
 
@@ -216,7 +216,7 @@ Implements IDisposable
 #End Region
 
 
-#Region "Format Conjugaision"
+#Region "Format Conjugaison"
 
 
     ''' <summary>
@@ -267,37 +267,37 @@ Implements IDisposable
         End Select
     End Sub
 
-    Private Sub CG0(ByRef _cgExplainTmp As String, ByRef currentCGData As CGData)
+    Private Sub CG0(ByRef cgExplainTmp As String, ByRef currentCGData As CGData)
         If Mid$(currentCGData.cgStructure(currentCGData.WhichCg, 0), 1, 2) <> "j'" Then
-            _cgExplainTmp &= "Je " & currentCGData.cgStructure(currentCGData.WhichCg, 0)
+            cgExplainTmp &= "Je " & currentCGData.cgStructure(currentCGData.WhichCg, 0)
         Else
-            _cgExplainTmp &= currentCGData.cgStructure(currentCGData.WhichCg, 0)
+            cgExplainTmp &= currentCGData.cgStructure(currentCGData.WhichCg, 0)
         End If
 
-        _cgExplainTmp &= "<BR>" & vbTab & "Tu " & currentCGData.cgStructure(currentCGData.WhichCg, 1)
-        _cgExplainTmp &= "<BR>" & vbTab & "Il " & currentCGData.cgStructure(currentCGData.WhichCg, 2)
-        _cgExplainTmp &= "<BR>" & vbTab & "Nous " & currentCGData.cgStructure(currentCGData.WhichCg, 3)
-        _cgExplainTmp &= "<BR>" & vbTab & "Vous " & currentCGData.cgStructure(currentCGData.WhichCg, 4)
-        _cgExplainTmp &= "<BR>" & vbTab & "Ils " & currentCGData.cgStructure(currentCGData.WhichCg, 5)
+        cgExplainTmp &= "<BR>" & vbTab & "Tu " & currentCGData.cgStructure(currentCGData.WhichCg, 1)
+        cgExplainTmp &= "<BR>" & vbTab & "Il " & currentCGData.cgStructure(currentCGData.WhichCg, 2)
+        cgExplainTmp &= "<BR>" & vbTab & "Nous " & currentCGData.cgStructure(currentCGData.WhichCg, 3)
+        cgExplainTmp &= "<BR>" & vbTab & "Vous " & currentCGData.cgStructure(currentCGData.WhichCg, 4)
+        cgExplainTmp &= "<BR>" & vbTab & "Ils " & currentCGData.cgStructure(currentCGData.WhichCg, 5)
     End Sub
-    Private Sub CG1(ByRef _cgExplainTmp As String, ByRef currentCGData As CGData)
-        _cgExplainTmp &= currentCGData.cgStructure(currentCGData.WhichCg, 0)
+    Private Sub CG1(ByRef cgExplainTmp As String, ByRef currentCGData As CGData)
+        cgExplainTmp &= currentCGData.cgStructure(currentCGData.WhichCg, 0)
     End Sub
-    Private Sub CG2(ByRef _cgExplainTmp As String, ByRef currentCGData As CGData)
-        _cgExplainTmp &= "(Tu) " + currentCGData.cgStructure(currentCGData.WhichCg, 0) + "<BR>" & vbTab & "(Nous) " & currentCGData.cgStructure(currentCGData.WhichCg, 1) + "<BR>" & vbTab & "(Vous) " & currentCGData.cgStructure(currentCGData.WhichCg, 2)
+    Private Sub CG2(ByRef cgExplainTmp As String, ByRef currentCGData As CGData)
+        cgExplainTmp &= "(Tu) " + currentCGData.cgStructure(currentCGData.WhichCg, 0) + "<BR>" & vbTab & "(Nous) " & currentCGData.cgStructure(currentCGData.WhichCg, 1) + "<BR>" & vbTab & "(Vous) " & currentCGData.cgStructure(currentCGData.WhichCg, 2)
     End Sub
-    Private Sub CG3(ByRef _cgExplainTmp As String, ByRef currentCGData As CGData)
+    Private Sub CG3(ByRef cgExplainTmp As String, ByRef currentCGData As CGData)
         If Mid$(currentCGData.cgStructure(currentCGData.WhichCg, 0), 1, 2) <> "j'" Then
-            _cgExplainTmp &= "Que je " & currentCGData.cgStructure(currentCGData.WhichCg, 0)
+            cgExplainTmp &= "Que je " & currentCGData.cgStructure(currentCGData.WhichCg, 0)
         Else
-            _cgExplainTmp &= "Que " & currentCGData.cgStructure(currentCGData.WhichCg, 0)
+            cgExplainTmp &= "Que " & currentCGData.cgStructure(currentCGData.WhichCg, 0)
         End If
 
-        _cgExplainTmp &= "<BR>" & vbTab & "Que tu " & currentCGData.cgStructure(currentCGData.WhichCg, 1)
-        _cgExplainTmp &= "<BR>" & vbTab & "Qu'il " & currentCGData.cgStructure(currentCGData.WhichCg, 2)
-        _cgExplainTmp &= "<BR>" & vbTab & "Que nous " & currentCGData.cgStructure(currentCGData.WhichCg, 3)
-        _cgExplainTmp &= "<BR>" & vbTab & "Que vous " & currentCGData.cgStructure(currentCGData.WhichCg, 4)
-        _cgExplainTmp &= "<BR>" & vbTab & "Qu'ils " & currentCGData.cgStructure(currentCGData.WhichCg, 5)
+        cgExplainTmp &= "<BR>" & vbTab & "Que tu " & currentCGData.cgStructure(currentCGData.WhichCg, 1)
+        cgExplainTmp &= "<BR>" & vbTab & "Qu'il " & currentCGData.cgStructure(currentCGData.WhichCg, 2)
+        cgExplainTmp &= "<BR>" & vbTab & "Que nous " & currentCGData.cgStructure(currentCGData.WhichCg, 3)
+        cgExplainTmp &= "<BR>" & vbTab & "Que vous " & currentCGData.cgStructure(currentCGData.WhichCg, 4)
+        cgExplainTmp &= "<BR>" & vbTab & "Qu'ils " & currentCGData.cgStructure(currentCGData.WhichCg, 5)
     End Sub
     ''' <summary>
     ''' Compound tenses 11 to 18 are not stored; they are built from the auxiliary and the past
@@ -305,16 +305,16 @@ Implements IDisposable
     ''' instead. With être the plural persons add "s" for agreement. Flag "2" (either auxiliary)
     ''' takes the avoir branch, matching the note that only avoir is listed.
     ''' </summary>
-    Private Sub CG4(ByRef _cgExplainTmp As String, ByRef currentCGData As CGData)
+    Private Sub CG4(ByRef cgExplainTmp As String, ByRef currentCGData As CGData)
         If currentCGData.cgStructure(1, 0) = "-" Then
-            _cgExplainTmp &= Peldatia.FrResource.GetText("HtmlTemple.CGNul")
+            cgExplainTmp &= Peldatia.FrResource.GetText("HtmlTemple.CGNul")
         Else
             If currentCGData.cgStructure(0, 1) = "1" Then
-                _cgExplainTmp &= "Je suis " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Tu es " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & _
+                cgExplainTmp &= "Je suis " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Tu es " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & _
                                   "Il est " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Nous sommes " & currentCGData.cgStructure(10, 0) & "s" & "<BR>" & vbTab & _
                                   "Vous êtes " & currentCGData.cgStructure(10, 0) & "s" & "<BR>" & vbTab & "Ils sont " & currentCGData.cgStructure(10, 0) & "s"
             Else
-                _cgExplainTmp &= "J'ai " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Tu as " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & _
+                cgExplainTmp &= "J'ai " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Tu as " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & _
                                     "Il a " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Nous avons " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & _
                                     "Vous avez " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Ils ont " & currentCGData.cgStructure(10, 0)
 
@@ -324,76 +324,76 @@ Implements IDisposable
     ''' <summary>
     ''' Same pattern as CG4, with the imparfait of the auxiliary.
     ''' </summary>
-    Private Sub CG5(ByRef _cgExplainTmp As String, ByRef currentCGData As CGData)
+    Private Sub CG5(ByRef cgExplainTmp As String, ByRef currentCGData As CGData)
         If currentCGData.cgStructure(1, 0) = "-" Then
-            _cgExplainTmp &= Peldatia.FrResource.GetText("HtmlTemple.CGNul")
+            cgExplainTmp &= Peldatia.FrResource.GetText("HtmlTemple.CGNul")
         Else
             If currentCGData.cgStructure(0, 1) = "1" Then
-                _cgExplainTmp &= "J'étais " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Tu étais " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & _
+                cgExplainTmp &= "J'étais " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Tu étais " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & _
                                   "Il était " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Nous étions " & currentCGData.cgStructure(10, 0) & "s" & "<BR>" & vbTab & _
                                   "Vous étiez " & currentCGData.cgStructure(10, 0) & "s" & "<BR>" & vbTab & "Ils étaient " & currentCGData.cgStructure(10, 0) & "s"
             Else
-                _cgExplainTmp &= "J'avais " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Tu avais " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & _
+                cgExplainTmp &= "J'avais " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Tu avais " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & _
                                     "Il avait " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Nous avions " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & _
                                     "Vous aviez " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Ils avaient " & currentCGData.cgStructure(10, 0)
             End If
         End If
     End Sub
-    Private Sub CG6(ByRef _cgExplainTmp As String, ByRef currentCGData As CGData)
+    Private Sub CG6(ByRef cgExplainTmp As String, ByRef currentCGData As CGData)
         If currentCGData.cgStructure(1, 0) = "-" Then
-            _cgExplainTmp &= Peldatia.FrResource.GetText("HtmlTemple.CGNul")
+            cgExplainTmp &= Peldatia.FrResource.GetText("HtmlTemple.CGNul")
         Else
             If currentCGData.cgStructure(0, 1) = "1" Then
-                _cgExplainTmp &= "Je fus " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Tu fus " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & _
+                cgExplainTmp &= "Je fus " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Tu fus " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & _
                                   "Il fut " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Nous fûmes " & currentCGData.cgStructure(10, 0) & "s" & "<BR>" & vbTab & _
                                   "Vous fûtes " & currentCGData.cgStructure(10, 0) & "s" & "<BR>" & vbTab & "Ils furent " & currentCGData.cgStructure(10, 0) & "s"
             Else
-                _cgExplainTmp &= "J'eus " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Tu eus " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & _
+                cgExplainTmp &= "J'eus " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Tu eus " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & _
                                     "Il eut " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Nous eûmes " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & _
                                     "Vous eûtes " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Ils eurent " & currentCGData.cgStructure(10, 0)
             End If
         End If
     End Sub
-    Private Sub CG7(ByRef _cgExplainTmp As String, ByRef currentCGData As CGData)
+    Private Sub CG7(ByRef cgExplainTmp As String, ByRef currentCGData As CGData)
         If currentCGData.cgStructure(1, 0) = "-" Then
-            _cgExplainTmp &= Peldatia.FrResource.GetText("HtmlTemple.CGNul")
+            cgExplainTmp &= Peldatia.FrResource.GetText("HtmlTemple.CGNul")
         Else
             If currentCGData.cgStructure(0, 1) = "1" Then
-                _cgExplainTmp &= "Je serai " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Tu seras " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & _
+                cgExplainTmp &= "Je serai " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Tu seras " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & _
                                   "Il sera " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Nous serons " & currentCGData.cgStructure(10, 0) & "s" & "<BR>" & vbTab & _
                                   "Vous serez " & currentCGData.cgStructure(10, 0) & "s" & "<BR>" & vbTab & "Ils seront " & currentCGData.cgStructure(10, 0) & "s"
             Else
-                _cgExplainTmp &= "J'aurai " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Tu auras " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & _
+                cgExplainTmp &= "J'aurai " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Tu auras " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & _
                                     "Il aura " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Nous aurons " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & _
                                     "Vous aurez " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Ils auront " & currentCGData.cgStructure(10, 0)
             End If
         End If
     End Sub
-    Private Sub CG8(ByRef _cgExplainTmp As String, ByRef currentCGData As CGData)
+    Private Sub CG8(ByRef cgExplainTmp As String, ByRef currentCGData As CGData)
         If currentCGData.cgStructure(1, 0) = "-" Then
-            _cgExplainTmp &= Peldatia.FrResource.GetText("HtmlTemple.CGNul")
+            cgExplainTmp &= Peldatia.FrResource.GetText("HtmlTemple.CGNul")
         Else
             If currentCGData.cgStructure(0, 1) = "1" Then
-                _cgExplainTmp &= "Que je sois " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Que tu sois " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & _
+                cgExplainTmp &= "Que je sois " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Que tu sois " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & _
                                   "Qu'il soit " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Que nous soyons " & currentCGData.cgStructure(10, 0) & "s" & "<BR>" & vbTab & _
                                   "Que vous soyez " & currentCGData.cgStructure(10, 0) & "s" & "<BR>" & vbTab & "Qu'ils soient " & currentCGData.cgStructure(10, 0) & "s"
             Else
-                _cgExplainTmp &= "Que j'aie " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Que tu aies " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & _
+                cgExplainTmp &= "Que j'aie " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Que tu aies " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & _
                                     "Qu'il ait " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Que nous ayons " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & _
                                     "Que vous ayez " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Qu'ils aient " & currentCGData.cgStructure(10, 0)
             End If
         End If
     End Sub
-    Private Sub CG9(ByRef _cgExplainTmp As String, ByRef currentCGData As CGData)
+    Private Sub CG9(ByRef cgExplainTmp As String, ByRef currentCGData As CGData)
         If currentCGData.cgStructure(1, 0) = "-" Then
-            _cgExplainTmp &= Peldatia.FrResource.GetText("HtmlTemple.CGNul")
+            cgExplainTmp &= Peldatia.FrResource.GetText("HtmlTemple.CGNul")
         Else
             If currentCGData.cgStructure(0, 1) = "1" Then
-                _cgExplainTmp &= "Que je fusse " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Que tu fusses " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & _
+                cgExplainTmp &= "Que je fusse " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Que tu fusses " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & _
                                   "Qu'il fût " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Que nous fussions " & currentCGData.cgStructure(10, 0) & "s" & "<BR>" & vbTab & _
                                   "Que vous fussiez " & currentCGData.cgStructure(10, 0) & "s" & "<BR>" & vbTab & "Qu'ils fussent " & currentCGData.cgStructure(10, 0) & "s"
             Else
-                _cgExplainTmp &= "Que j'eusse " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Que tu eusses " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & _
+                cgExplainTmp &= "Que j'eusse " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Que tu eusses " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & _
                                     "Qu'il eût " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Que nous eussions " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & _
                                     "Que vous eussiez " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Qu'ils eussent " & currentCGData.cgStructure(10, 0)
             End If
@@ -403,16 +403,16 @@ Implements IDisposable
     ''' Conditionnel passé lists both the conditional and the subjunctive-imperfect form of the
     ''' auxiliary, and plurals take an optional "(s)".
     ''' </summary>
-    Private Sub CG10(ByRef _cgExplainTmp As String, ByRef currentCGData As CGData)
+    Private Sub CG10(ByRef cgExplainTmp As String, ByRef currentCGData As CGData)
         If currentCGData.cgStructure(1, 0) = "-" Then
-            _cgExplainTmp &= Peldatia.FrResource.GetText("HtmlTemple.CGNul")
+            cgExplainTmp &= Peldatia.FrResource.GetText("HtmlTemple.CGNul")
         Else
             If currentCGData.cgStructure(0, 1) = "1" Then
-                _cgExplainTmp &= "Je serais / je fusse " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Tu serais / fusses " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & _
+                cgExplainTmp &= "Je serais / je fusse " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Tu serais / fusses " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & _
                                   "Il serait / fût " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Nous serions / fussions " & currentCGData.cgStructure(10, 0) & "(s)" & "<BR>" & vbTab & _
                                   "Vous seriez / fussiez " & currentCGData.cgStructure(10, 0) & "(s)" & "<BR>" & vbTab & "Ils seraient / fussent " & currentCGData.cgStructure(10, 0) & "(s)"
             Else
-                _cgExplainTmp &= "J'aurais / j'eusse " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Tu aurais / eusses " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & _
+                cgExplainTmp &= "J'aurais / j'eusse " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Tu aurais / eusses " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & _
                                     "Il aurait / eût " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Nous aurions / eussions " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & _
                                     "Vous auriez / eussiez " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "Ils auraient / eussent " & currentCGData.cgStructure(10, 0)
             End If
@@ -421,21 +421,21 @@ Implements IDisposable
     ''' <summary>
     ''' Imperative passé has only the tu, nous and vous persons.
     ''' </summary>
-    Private Sub CG11(ByRef _cgExplainTmp As String, ByRef currentCGData As CGData)
+    Private Sub CG11(ByRef cgExplainTmp As String, ByRef currentCGData As CGData)
         If currentCGData.cgStructure(1, 0) = "-" Then
-            _cgExplainTmp &= Peldatia.FrResource.GetText("HtmlTemple.CGNul")
+            cgExplainTmp &= Peldatia.FrResource.GetText("HtmlTemple.CGNul")
         Else
             If currentCGData.cgStructure(0, 1) = "1" Then
-                _cgExplainTmp &= "(Tu) sois " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "(Nous) soyons " & currentCGData.cgStructure(10, 0) & "s" & "<BR>" & vbTab & _
+                cgExplainTmp &= "(Tu) sois " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "(Nous) soyons " & currentCGData.cgStructure(10, 0) & "s" & "<BR>" & vbTab & _
                                   "(Vous) soyez " & currentCGData.cgStructure(10, 0) & "s"
             Else
-                _cgExplainTmp &= "(Tu) aie " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "(Nous) ayons " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & _
+                cgExplainTmp &= "(Tu) aie " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & "(Nous) ayons " & currentCGData.cgStructure(10, 0) & "<BR>" & vbTab & _
                                     "(Vous) ayez " & currentCGData.cgStructure(10, 0)
             End If
         End If
     End Sub
 
-    ' Get Orginal line of Conjugaision at cgIdx
+    ' Get Original line of Conjugaison at cgIdx
     Public Function GetCGIdx(ByVal RecordId As Integer) As DBIndex
         Dim Idx As DBIndex = Database.ReadIndex(RecordId)
         ' This tag tells FormatCGDATA to store the tense it finds in RecordType.
@@ -543,7 +543,7 @@ Implements IDisposable
 
     ' Return the indexes of the GListCG categories which contain this Cg
     Public Function FormatCGDATA(ByVal cgExp As String, ByVal cgIdx As DBIndex, ByVal NeedHighLight As Boolean, ByRef currentCGData As CGData) As List(Of Integer)
-        Dim pManyLine, pLen As Integer, WasFond As Boolean
+        Dim pManyLine, pLen As Integer, WasFound As Boolean
         Dim m_haspronoms As Boolean
         Dim pCgCategoryList As New List(Of Integer)
 
@@ -602,8 +602,8 @@ Implements IDisposable
                         currentCGData.cgStructure(pManyLine, pLen) = GetHighLightLine(currentCGData.cgStructure(pManyLine, pLen), VerboStringArray(pLen))
                     End If
 
-                    If WasFond = False Then currentCGData.WhichCg = pManyLine
-                    WasFond = True
+                    If WasFound = False Then currentCGData.WhichCg = pManyLine
+                    WasFound = True
 
                     If currentCGData.WhichCg = 0 Then currentCGData.WhichCg = 1
                     ' Lines are visited in order, so each line's category is added only once.
@@ -656,46 +656,46 @@ Implements IDisposable
     ''' <summary>
     ''' WhichCg values 1 to 18 select a formatter; 0, 99 and any other value add nothing.
     ''' </summary>
-    Sub CG_GenerateBody(ByRef currentCGData As CGData, ByRef _cgExplainTmp As String)
+    Sub CG_GenerateBody(ByRef currentCGData As CGData, ByRef cgExplainTmp As String)
         Select Case currentCGData.WhichCg
             Case 1, 2, 3, 4, 7
-                CG0(_cgExplainTmp, currentCGData)
+                CG0(cgExplainTmp, currentCGData)
             Case 9, 10
-                CG1(_cgExplainTmp, currentCGData)
+                CG1(cgExplainTmp, currentCGData)
             Case 8
-                CG2(_cgExplainTmp, currentCGData)
+                CG2(cgExplainTmp, currentCGData)
             Case 5, 6
-                CG3(_cgExplainTmp, currentCGData)
+                CG3(cgExplainTmp, currentCGData)
             Case 11
-                CG4(_cgExplainTmp, currentCGData)
+                CG4(cgExplainTmp, currentCGData)
             Case 12
-                CG5(_cgExplainTmp, currentCGData)
+                CG5(cgExplainTmp, currentCGData)
             Case 13
-                CG6(_cgExplainTmp, currentCGData)
+                CG6(cgExplainTmp, currentCGData)
             Case 14
-                CG7(_cgExplainTmp, currentCGData)
+                CG7(cgExplainTmp, currentCGData)
             Case 15
-                CG8(_cgExplainTmp, currentCGData)
+                CG8(cgExplainTmp, currentCGData)
             Case 16
-                CG9(_cgExplainTmp, currentCGData)
+                CG9(cgExplainTmp, currentCGData)
             Case 17
-                CG10(_cgExplainTmp, currentCGData)
+                CG10(cgExplainTmp, currentCGData)
             Case 18
-                CG11(_cgExplainTmp, currentCGData)
+                CG11(cgExplainTmp, currentCGData)
         End Select
     End Sub
 
 #End Region
 
 
-#Region "Output Formated"
+#Region "Output Formatted"
 
 
     ''' <summary>
     ''' WhichCg = Nothing is true for 0, so an unset tense falls back to 1, Indicatif Présent.
     ''' </summary>
     Public Function CG_Generate(ByVal plainTxt As Boolean, ByRef currentCGData As CGData) As String
-        Dim _cgExplainTmp As String
+        Dim cgExplainTmp As String
         If currentCGData.WhichCg = Nothing Then
             currentCGData.WhichCg = 1
         End If
@@ -716,17 +716,17 @@ Implements IDisposable
             Return CG_GenerateAll(plainTxt, currentCGData)
         End If
 
-        CG_GenerateBody(currentCGData, _cgExplainTmp)
+        CG_GenerateBody(currentCGData, cgExplainTmp)
 
-        AppendSuffix(currentCGData.WhichCg, _cgExplainTmp, currentCGData)
+        AppendSuffix(currentCGData.WhichCg, cgExplainTmp, currentCGData)
 
 
-        Dim _cgCategory As Integer = GetCgListIdx(currentCGData.WhichCg)
+        Dim cgCategory As Integer = GetCgListIdx(currentCGData.WhichCg)
         ' Example: WhichCg 11 gives position 1, so "Indicatif Passé Composé" followed by its
         ' Chinese label.
-        Dim _cgCategoryStr As String = CGCategoryList(_cgCategory).ToString & " " & CgToolTip(_cgCategory)
-        CgHtmlTxt = CgHtmlTxt.Replace("@MAINCG", _cgExplainTmp) _
-        .Replace("@CGTYPE", _cgCategoryStr)
+        Dim cgCategoryStr As String = CGCategoryList(cgCategory).ToString & " " & CgToolTip(cgCategory)
+        CgHtmlTxt = CgHtmlTxt.Replace("@MAINCG", cgExplainTmp) _
+        .Replace("@CGTYPE", cgCategoryStr)
 
         If plainTxt Then
             ' Only uppercase "<BR>" becomes a line break; tabs become spaces and the tip
@@ -743,7 +743,7 @@ Implements IDisposable
     End Function
 
     Public Function CG_GenerateAll(ByVal plainTxt As Boolean, ByRef currentCGData As CGData) As String
-        Dim _cgExplainTmp As String
+        Dim cgExplainTmp As String
         Dim CgHtmlTxt As String
         If plainTxt Then
             CgHtmlTxt = "@GROUP<BR>@MAINCG<BR><BR>@CGTIPS"
@@ -757,9 +757,9 @@ Implements IDisposable
         ' Positions 0 to 17 cover every tense; 18 is this "all" entry itself.
         For i = 0 To 17
             currentCGData.WhichCg = CGCategoryList(i).GetWhichCg
-            _cgExplainTmp &= "<i>" & CGCategoryList(i).ToString & ": </i><br />"
-            CG_GenerateBody(currentCGData, _cgExplainTmp)
-            _cgExplainTmp &= "<br /><br />"
+            cgExplainTmp &= "<i>" & CGCategoryList(i).ToString & ": </i><br />"
+            CG_GenerateBody(currentCGData, cgExplainTmp)
+            cgExplainTmp &= "<br /><br />"
         Next
 
         ' Leaves WhichCg at 99, so the caller's data shows that all tenses were listed. It also
@@ -767,7 +767,7 @@ Implements IDisposable
         currentCGData.WhichCg = 99
 
         ' Replace with Nothing removes the placeholder.
-        CgHtmlTxt = CgHtmlTxt.Replace("@MAINCG", _cgExplainTmp).Replace("@CGTYPE", Nothing)
+        CgHtmlTxt = CgHtmlTxt.Replace("@MAINCG", cgExplainTmp).Replace("@CGTYPE", Nothing)
 
         If plainTxt Then
             Return CgHtmlTxt.Replace("<BR>", vbCrLf).Replace("<br />", vbCrLf).Replace(vbTab, " ").Replace("<B>", "").Replace("</B>", "").Replace("<b>", "").Replace("</b>", "").Replace("<i>", "").Replace("</i>", "").Replace("@CGTIPS", "")
@@ -782,12 +782,12 @@ Implements IDisposable
     Public Function CG_GenerateSpeak(ByVal currentCGData As CGData) As String
         ' The Nothing test is also true for "".
         If currentCGData.CurrentCGOriginalForm = Nothing Then Return Nothing
-        Dim _cgBody As String = "  " & currentCGData.CurrentCGOriginalForm.ToUpper & " ?. "
-        CG_GenerateBody(currentCGData, _cgBody)
+        Dim cgBody As String = "  " & currentCGData.CurrentCGOriginalForm.ToUpper & " ?. "
+        CG_GenerateBody(currentCGData, cgBody)
         ' Line breaks become "?" separators before the markup filter runs.
-        _cgBody = _cgBody.Replace("<BR>", "?")
-        _cgBody = DicData.FilteHTML(_cgBody, True)
-        Return _cgBody
+        cgBody = cgBody.Replace("<BR>", "?")
+        cgBody = DicData.FilteHTML(cgBody, True)
+        Return cgBody
     End Function
 
 #Region "Garbage Collection"
